@@ -1,0 +1,66 @@
+using System;
+using System.Collections.Generic;
+using System.Runtime.InteropServices;
+
+namespace BELVIFEN
+{
+    public class Func
+    {
+        public string name;
+        public int id;
+        public List<Port> inports;
+        public List<Port> outports;
+        public List<Func> funcs; //contained funcs
+
+        /* for modules */
+        public Module module; // description of the module defined by this func
+
+        /* flags */
+        public bool module_made;
+        public bool done;
+
+        public int ln;
+
+        public Func(string name, int ln)
+        {
+            this.name = name;
+
+            this.module = null;
+            this.ln = ln;
+            this.id = Uty.unique_func_id();
+            this.inports = new List<Port>();
+            this.outports = new List<Port>();
+            this.funcs = new List<Func>();
+        }
+
+        // Recursion Check
+        [return: MarshalAs(UnmanagedType.U1)]
+        public bool rec_check(List<Func> funcs, IndentedList list, Errors errors)
+        {
+            // A func already on the call path means a cycle, and it is reported once with the
+            // func's line.
+            if(funcs.Contains(this))
+            {
+                // "called recursivly" is for spec-rule definition, do not change it
+                errors.Add(ln, string.Format("{0} called recursivly", name));
+                return true;
+            }
+
+            // The list is shared and never popped, so it accumulates every func visited. The loop
+            // walks this same list, not this func's own funcs.
+            funcs.Add(this);
+            foreach(Func func in funcs)
+            {
+                if(func == this)
+                {
+                    continue;
+                }
+                if(func.rec_check(funcs, list, errors))
+                {
+                    return true;
+                }
+            }
+            return false;
+        }
+    }
+}

@@ -1,0 +1,116 @@
+Imports System.Data.SqlClient
+
+Namespace BELVIFEN
+Partial Public Class frmPrincipal
+    Inherits System.Windows.Forms.Form
+
+    Public Delegate Sub Delegando(ByVal texto As String)
+
+    Public Delegate Sub HabilitandoBotao(ByVal Visibilidade As Boolean)
+
+
+    Private strRec As String
+
+    Public Class SocketClass
+        Public BufferSize As Integer = 8192 'size of receive buffer
+        Public buffer() As Byte = New [Byte](BufferSize) {}
+    End Class
+
+    Private Continuar As Boolean
+
+    Private CodigoCatraca8x As String
+
+    Private Sub Button1_Click_1(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button1.Click
+        Dim Conn As New SqlConnection(StringConexao)
+        Dim Dados() As String
+        Try
+            If Continuar = True Then
+                strRec = "2230]2230]]]]"
+                Dados = Split(strRec, "]")
+                If Dados.Count > 1 Then
+                    CodigoCatraca8x = Dados(0)
+                    If CodigoCatraca8x.LastIndexOf("+") <> -1 Then CodigoCatraca8x = CodigoCatraca8x.Substring(0, 2)
+                    If Valida_Numero(Dados(1)) Then
+                        Try
+                            If cfg.Utiliza_Cartao Then
+                                cfg.VarPublica2 = Retorna_Consulta("select cod_cli from cad_clientes where cod_cartao = " & Convert.ToInt64(Dados(1)).ToString, "")
+                                If Valida_Numero(cfg.VarPublica2) Then
+                                    cfg.Cod_Cli = cfg.VarPublica2
+                                Else
+                                    cfg.Cod_Cli = Dados(1)
+                                End If
+                            Else
+                                cfg.Cod_Cli = Dados(1)
+                            End If
+                        Catch ex As Exception
+                            ChamaMetodo("Erro ao pegar o código do cliente: " & Err.Description)
+                        End Try
+                        Try
+                            Pega_Dados_Cliente()
+                        Catch ex As Exception
+                            ChamaMetodo("Erro ao chamar pega_dados_cliente: " & Err.Description)
+                        End Try
+                        ImpressaoTreino(CInt(cfg.Cod_Cli))
+                        Exit Sub
+                    Else
+                        Try
+                            If Dados(0).Length > 3 Then
+                                If Strings.Right(Dados(0), 3) = "+81" Then
+                                    If cfg.Cod_Cli <> 0 Then
+                                        Grava_Frequencia(0)
+
+                                        Try
+                                            If cfg.Utilizar_Impressora_Termica Then
+                                                If cfg.Imprimir_Treino Then
+                                                    If cfg.Imprimir_A_Vontade Then
+                                                        ImpressaoTreino(CInt(cfg.Cod_Cli))
+                                                    Else
+                                                        cfg.VarPublica1 = Retorna_Consulta("select count(*) from mov_frequencia where cod_cli = " & cfg.Cod_Cli.ToString & " and data='" & Format(Date.Now, "dd/MM/yyyy") & "'", "")
+                                                        If Valida_Numero(cfg.VarPublica1) Then
+                                                            If Convert.ToInt32(cfg.VarPublica1) = 1 Then
+                                                                ImpressaoTreino(CInt(cfg.Cod_Cli))
+                                                            End If
+                                                        End If
+                                                    End If
+                                                End If
+                                            End If
+                                        Catch ex As Exception
+                                            ChamaMetodo("Erro ao chamar impressao treino dentro do acesso livre: " & Err.Description)
+                                        End Try
+
+                                        cfg.Cod_Cli = 0
+
+                                    Else
+                                        If mnuMostrarResultado.Checked Then
+                                            ChamaMetodo("Cliente = 0: " & cfg.Cod_Cli.ToString & vbNewLine & "Retorno catraca: " & Dados(0).ToString)
+                                            MensagemErroS4 &= "Cliente = 0: " & cfg.Cod_Cli.ToString & vbNewLine & "Retorno catraca: " & Dados(0).ToString & vbNewLine
+                                        End If
+                                    End If
+                                Else
+                                    If mnuMostrarResultado.Checked Then
+                                        ChamaMetodo("Cliente: " & cfg.Cod_Cli.ToString & vbNewLine & "Retorno catraca <> +81: " & Dados(0).ToString)
+                                        MensagemErroS4 &= "Cliente: " & cfg.Cod_Cli.ToString & vbNewLine & "Retorno catraca <> +81: " & Dados(0).ToString & vbNewLine
+                                    End If
+                                End If
+                            Else
+                                If mnuMostrarResultado.Checked Then
+                                    ChamaMetodo("Cliente: " & cfg.Cod_Cli.ToString & vbNewLine & "Retorno catraca lenght menor que 3: " & Dados(0).ToString)
+                                    MensagemErroS4 &= "Cliente: " & cfg.Cod_Cli.ToString & vbNewLine & "Retorno catraca lenght menor que 3: " & Dados(0).ToString & vbNewLine
+                                End If
+                            End If
+                        Catch ex As Exception
+                            ChamaMetodo("Erro ao girar a catraca: " & Err.Description)
+                        End Try
+                    End If
+                Else
+                    ChamaMetodo(Recado)
+                End If
+            End If
+        Catch ex As Exception
+            ChamaMetodo("Erro Terceiro bloco: " & Err.Description)
+        End Try
+    End Sub
+
+    Private MensagemErroS4 As String
+End Class
+End Namespace
