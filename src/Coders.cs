@@ -778,11 +778,11 @@ namespace BELVIFEN
 				func.outports[0].link = new Link("out", module);
 			}
 			out_link = func.outports[0].link;
-			// The simple in-module adder is used when both exponents are zero-width. It is also
-			// used in NaN-wire mode when no pairing of overflow with underflow exists. C#
+			// The simple in-module adder is used when both exponents are absent or zero-width. It
+			// is also used in NaN-wire mode when no pairing of overflow with underflow exists. C#
 			// precedence reads the condition as !nan_wire || (!(of1&&uf2) && !(uf1&&of2)).
 			// Otherwise a _add submodule handles the flags.
-			if(in1_link.exp.width == 0 && in2_link.exp.width == 0)
+			if((in1_link.exp == null || in1_link.exp.width == 0) && (in2_link.exp == null || in2_link.exp.width == 0))
 			{
 				if(!eiviron.nan_wire||
 					!(in1_link.of!=null && in2_link.uf!=null)
@@ -832,7 +832,7 @@ namespace BELVIFEN
 			out_link = top_func.outports[0].link;
 			// For subtraction the conflicting pairs are same-direction flags (of with of, uf with
 			// uf), because subtracting flips the second operand's direction.
-			if(in1_link.exp.width == 0 && in2_link.exp.width == 0)
+			if((in1_link.exp == null || in1_link.exp.width == 0) && (in2_link.exp == null || in2_link.exp.width == 0))
 			{
 				if(!eiviron.nan_wire||
 					!(in1_link.of!=null && in2_link.of!=null)
@@ -4091,6 +4091,46 @@ namespace BELVIFEN
 			module.norm(func.outports[0].link, func.inports[0].link, (int)(func.inports[1].link.man.bias), coder_ln);
 			func.done = true;
 			func.outports[0].link.specified = true;
+			return true;
+		}
+
+		/// <summary>
+		/// Coder of a procedure's func: once its inputs are specified, its module is made under the
+		/// given one, and the coders of its funcs run pass after pass until a pass does no more.
+		/// Funcs still not done then are reported.
+		/// </summary>
+		public static bool fd_coder(Module module, Func func, IndentedList list, Eiviron eiviron, Errors coder_errors)
+		{
+			Module work_module;
+			bool again;
+
+			if(!io_check(func, list, eiviron, coder_errors))
+			{
+				return false;
+			}
+			work_module = new Module(func.name, module, list, eiviron, coder_errors, func.ln);
+			func.module = work_module;
+			func.module_made = true;
+			do
+			{
+				again = false;
+				foreach(Func f in func.funcs)
+				{
+					if(!f.done && f.coder(work_module, f, list, eiviron, coder_errors))
+					{
+						again = true;
+					}
+				}
+			} while(again);
+			foreach(Func f in func.funcs)
+			{
+				if(!f.done)
+				{
+					coder_errors.Add(f.ln, string.Format("function({0}) not coded in func({1})", f.name, func.name));
+				}
+			}
+			work_module.finish();
+			func.done = true;
 			return true;
 		}
 

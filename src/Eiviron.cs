@@ -12,6 +12,7 @@ namespace BELVIFEN {
 		public double and_or_delay;
 		public bool nan_wire;
 		public int nan_result; //0:Error 1:Warning -1:Nothing		//◆v202
+		public const int NAN_PROPA = 0, NAN_POSI = 1, NAN_FLAG = -1;	// nan_result: NaN propagates, counts as true, counts as false
 		public int noise_bits;
 		public bool ignore_noise;
 		public long near_zero;

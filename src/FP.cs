@@ -98,6 +98,9 @@ namespace BELVIFEN {
     }
 
     public class Node {
+        // operation codes (ope); eq_str switches on ope - 1
+        public const int OLD = 0, LET = 1, ADD = 2, SUB = 3, MUL = 4, AND = 5, OR = 6, XOR = 7, MPX = 8, CONCAT = 9;
+
         private Wire _left_wire;
         private int _ope;
         private List<ModWire> _right_wires;
@@ -363,4 +366,14 @@ namespace BELVIFEN {
 
         public bool erase { get { return _erase; } set { _erase = value; } }
     }
+
+    // other names of the Node codes
+    public static class MWire {
+        public const int OLD = Node.OLD, NOP = Node.LET, ADD2 = Node.ADD, SUB2 = Node.SUB, MUL2 = Node.MUL,
+            AND2 = Node.AND, OR2 = Node.OR, EXOR2 = Node.XOR, IF3 = Node.MPX, CONCAT2 = Node.CONCAT;
+    }
+    public static class EnOpe {
+        public const int WIRE = 0, D_LET = Node.LET, B_AND = Node.AND, B_OR = Node.OR, B_XOR = Node.XOR, D_MPX1 = Node.MPX, D_CAT = Node.CONCAT;
+    }
+    public static class Ops { public const int Mow = Node.MPX; }
 }

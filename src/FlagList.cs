@@ -53,7 +53,7 @@ namespace BELVIFEN
             int n = _nflag;
             _nflag++;
             // New wires are one bit wide, so they are never taken for constants.
-            w = new Wire(String.Format("{0}_{1}", _name, n), true, 0, 1, 0);
+            w = new Wire(String.Format("{0}_{1}", _name, n), true, 0, 1, 0, _module);
             _flags.Add(w);
             return w;
         }
@@ -78,7 +78,7 @@ namespace BELVIFEN
                 this.add(in1);
             }
             else {
-                _module.make_node("{0} & {1}", _eiviron.and_or_delay, this.make(), in1, in2);
+                _module.and(this.make(), in1, in2);
             }
         }
         /// <summary>
@@ -97,7 +97,7 @@ namespace BELVIFEN
                 this.add(in1);
             }
             else {
-                module.make_node("{0} & {1}", _eiviron.and_or_delay, this.make(), in1, in2);
+                module.and(this.make(), in1, in2);
             }
         }
         public void add_and_not(Wire in1, Wire in2)
@@ -114,7 +114,7 @@ namespace BELVIFEN
                 this.add(in1);
             }
             else {
-                _module.make_node("{0} & ~{1}", _eiviron.and_or_delay, this.make(), in1, in2);
+                _module.and_not(this.make(), in1, in2);
             }
         }
         public void add_and_not(Module module, Wire in1, Wire in2)
@@ -129,7 +129,7 @@ namespace BELVIFEN
                 this.add(in1);
             }
             else {
-                module.make_node("{0} & ~{1}", _eiviron.and_or_delay, this.make(), in1, in2);
+                module.and_not(this.make(), in1, in2);
             }
         }
 
@@ -143,7 +143,7 @@ namespace BELVIFEN
                 return null;
             }
             else if (_last != null && _flags.Count == 1) {
-                _module.make_let(_last, _flags[0]);
+                _module.let(_last, _module.mod_wire(_flags[0]));
                 w = _last;
             }
             else {
@@ -154,7 +154,7 @@ namespace BELVIFEN
                     // With a target wire, the final pair is ORed straight into it instead of into
                     // a numbered wire.
                     if (_last != null && _flags.Count == 2) {
-                        _module.make_or(_last, _flags[0], _flags[1]);
+                        _module.or(_last, _flags[0], _flags[1]);
                         w = _last;
                         return w;
                     }
@@ -163,7 +163,7 @@ namespace BELVIFEN
                         if (i < _flags.Count - 1) {
                             int n = _nflag;
                             _nflag++;
-                            w = _module.make_or(String.Format("{0}_{1}", _name, n),
+                            w = _module.or(String.Format("{0}_{1}", _name, n),
                                                 _flags[i], _flags[i+1]);
                             wires.Add(w);
                         }
@@ -200,16 +200,16 @@ namespace BELVIFEN
                 return null;
             }
             else if (_flags.Count == 1) {
-                w1 = new Wire(name);
+                w1 = new Wire(name, _module);
                 w1.copy(_flags[0]);
-                _module.make_let(w1, _flags[0]);
+                _module.let(w1, _module.mod_wire(_flags[0]));
                 w = w1;
             }
             else {
                 wires = new List<Wire>();
                 while (_flags.Count > 1) {
                     if (_flags.Count == 2) {
-                        w1 = _module.make_or(name, _flags[0], _flags[1]);
+                        w1 = _module.or(name, _flags[0], _flags[1]);
                         w = w1;
                         return w;
                     }
@@ -218,7 +218,7 @@ namespace BELVIFEN
                         if (i < _flags.Count - 1) {
                             int n = _nflag;
                             _nflag++;
-                            w2 = _module.make_or(String.Format("{0}_{1}", _name, n),
+                            w2 = _module.or(String.Format("{0}_{1}", _name, n),
                                                  _flags[i], _flags[i+1]);
                             wires.Add(w2);
                         }

@@ -616,6 +616,91 @@ namespace BELVIFEN
             return "";
         }
 
+        /// <summary>
+        /// Builds the Func of a procedure. Its ports reach the links inside through inport and
+        /// outport functions; each node becomes a child Func when it calls a procedure, otherwise a
+        /// standard function. A child's ports are linked here, in the caller's links.
+        /// </summary>
+        public Func make_fd(Proc proc, Errors compile_errors, Func parent_func, AllocProc alloc_proc)
+        {
+            Func func, child;
+            Port port;
+            Proc callee;
+            int i;
+            List<Link> defined_links = new List<Link>();
+            List<Link> undefined_links = new List<Link>();
+            int ln = alloc_proc != null ? alloc_proc.ln : proc.ln;
+
+            func = new Func(proc.name, ln);
+            func.coder = Coders.fd_coder;
+            if (parent_func != null)
+            {
+                parent_func.funcs.Add(func);
+            }
+
+            // Inports first, so the body finds its inputs defined; outports next, so their
+            // links wait in undefined_links until the body defines them.
+            foreach (Var invar in proc.inports)
+            {
+                port = new Port(invar.name, func);
+                port.func = alloc_std_func(func, "inport", null, new List<Var> { invar },
+                    defined_links, undefined_links, compile_errors, proc.ln);
+                func.inports.Add(port);
+            }
+            foreach (Var outvar in proc.outports)
+            {
+                port = new Port(outvar.name, func);
+                port.func = alloc_std_func(func, "outport", new List<Var> { outvar }, null,
+                    defined_links, undefined_links, compile_errors, proc.ln);
+                func.outports.Add(port);
+            }
+
+            foreach (AllocProc ap in proc.alloc_procs)
+            {
+                // A call of the procedure's own name means the standard function of that name.
+                callee = ap.name == proc.name ? null : proc.search(ap.name);
+                if (callee == null)
+                {
+                    // Names that are neither procedures nor standard functions were reported when
+                    // the node was allocated.
+                    alloc_std_func(func, ap.name, ap.invars, ap.outvars, defined_links, undefined_links, compile_errors, ap.ln);
+                    continue;
+                }
+                child = make_fd(callee, compile_errors, func, ap);
+                if (ap.invars.Count != child.inports.Count)
+                    compile_errors.Add(ap.ln, string.Format("number of inlinks({0}) not match inports({2}) of function({1})",
+                        ap.invars.Count, ap.name, child.inports.Count));
+                for (i = 0; i < child.inports.Count && i < ap.invars.Count; ++i)
+                {
+                    port = child.inports[i];
+                    if (ap.invars[i] == null) { continue; }
+                    port.link = get_inlink(func, ap.invars[i], false, defined_links, undefined_links, "D", list, compile_errors, ap.ln);
+                    if (port.link == null)
+                    {
+                        if (!ap.invars[i].is_tmp)
+                            compile_errors.Add(ap.ln, "illegal link(" + ap.invars[i].name + ")");
+                        continue;
+                    }
+                    port.func.inports[0].link = port.link;
+                    port.link.dests.Add(child);
+                }
+                for (i = 0; i < child.outports.Count && i < ap.outvars.Count; ++i)
+                {
+                    port = child.outports[i];
+                    if (ap.outvars[i] == null) { continue; }
+                    port.link = get_outlink(func, ap.outvars[i].name, defined_links, undefined_links, "A", dummy_module, ap.ln);
+                    if (port.link == null)
+                    {
+                        compile_errors.Add(ap.ln, "outlink(" + ap.outvars[i].name + ") has no link");
+                        continue;
+                    }
+                    port.func.outports[0].link = port.link;
+                    port.link.src = child;
+                }
+            }
+            return func;
+        }
+
         // func_name(inlinks) = (outlinks) という、簡潔な記述から extern func インスタンスの生成を行う
         public unsafe Func alloc_std_func(Func parent_func, string name, List<Var> innames, List<Var> outnames,
             List<Link> defined_links, List<Link> undefined_links, Errors compile_errors, int ln)

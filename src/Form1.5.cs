@@ -7,9 +7,6 @@ namespace BELVIFEN
 {
 public partial class Form1 : Form
 {
-	public Module dummy_module;
-	public StreamWriter chkfile;
-
 	/// <summary>
 	/// Walks one module level: copies finished external input values in, recurses into nodes and
 	/// submodules, then pushes finished local outputs back out. Returns true if any node or
@@ -256,7 +253,7 @@ public partial class Form1 : Form
 		case MWire.CONCAT2:
 		{
 			ulong uval;
-			uval = Uty.conv_su(val[1]);
+			uval = Uty.conv_su(val[1] & Module1.mask(width[1]));
 			rc =  Uty.mul_val(val[0],Uty.exp2(width[1]), dummy_module) + (Int64)uval;
 			break;
 		}

@@ -4,6 +4,10 @@ using System.Runtime.InteropServices;
 
 namespace BELVIFEN
 {
+    // The coders of Coders.cs share this signature: they build the nodes of one func in the given
+    // module and return true once the func is done.
+    public delegate bool Coder(Module module, Func func, IndentedList list, Eiviron eiviron, Errors coder_errors);
+
     public class Func
     {
         public string name;
@@ -14,6 +18,7 @@ namespace BELVIFEN
 
         /* for modules */
         public Module module; // description of the module defined by this func
+        public Coder coder;   // builds this func: a standard function's coder, or fd_coder for a procedure
 
         /* flags */
         public bool module_made;

@@ -29,7 +29,7 @@ namespace BELVIFEN
 		    outports = new List<LinkFT>();
 		    children = new List<FuncTree>();;
 		    alloc_fts = new List<AllocFT>();
-		    root_terms = new Terms(-1, null);
+		    root_terms = new Terms(null, -1);
 		    links = new List<LinkFT>();
 
 		    
@@ -240,7 +240,7 @@ namespace BELVIFEN
 		    if(terms.dangling == null){ dandl = "none"; }
 		    else { dandl = terms.dangling.str; }
 
-		    str = String.Format("terms: level({0}), line({1}), dangling({2})\r\n", terms.level, terms.line_idx, dandl);
+		    str = String.Format("terms: level({0}), line({1}), dangling({2})\r\n", terms.level, terms.ln, dandl);
 
 		    foreach(Term term in terms.terms){
 		        str = str + String.Format("{0}term: {1}\r\n", Uty.space_str(level), disp_term(term, level+1));
@@ -577,7 +577,7 @@ namespace BELVIFEN
 		    }
 		    for(int i=0; i < Uty.std_funcs.Length; i++){
 		        if(Uty.std_funcs[i].name == func_name){
-		            return Uty.std_funcs[i].outlink_names.Count;
+		            return Uty.std_funcs[i].outvar_names.Count;
 		        }
 		    }
 		    return -1;
@@ -593,7 +593,7 @@ namespace BELVIFEN
 		    }
 		    for(int i=0; i < Uty.std_funcs.Length; i++){
 		        if(Uty.std_funcs[i].name == func_name){
-		            return Uty.std_funcs[i].inlink_names.Count;
+		            return Uty.std_funcs[i].invar_names.Count;
 		        }
 		    }
 		    return -1;
@@ -605,10 +605,10 @@ namespace BELVIFEN
 		    alloc = null;
 
 		    if(out0 == null){
-		        out0 = tmp_link(func_alloc.line_idx, func_alloc.func);
+		        out0 = tmp_link(func_alloc.ln, this);
 		    }
 
-		    alloc = new AllocFT(func_alloc.line_idx);
+		    alloc = new AllocFT(func_alloc.ln);
 		    alloc.name = func_alloc.name;
 
 		    
@@ -625,13 +625,13 @@ namespace BELVIFEN
 		    else if(cnt > 1){
 		        out0.links = new List<LinkFT>();
 		        for(int i = 0; i < cnt; i++){
-		            out1 = tmp_link(func_alloc.line_idx, func_alloc.func);
+		            out1 = tmp_link(func_alloc.ln, this);
 		            alloc.outlinks.Add(out1);
 		            out0.links.Add(out1);
 		        }
 		    }
 		    else{
-		        errors.Add(func_alloc.line_idx, String.Format("function({0}) not found", func_alloc.name));
+		        errors.Add(func_alloc.ln, String.Format("function({0}) not found", func_alloc.name));
 		    }
 		    
 
@@ -639,8 +639,8 @@ namespace BELVIFEN
 
 		    // The input count is taken but not checked against the number of argument terms.
 		    cnt = incnt(func_alloc.name);
-		    foreach(Term in0 in func_alloc.terms){
-		        alloc0 = alloc_term(null, in0, func_alloc.line_idx);
+		    foreach(Term in0 in func_alloc.terms.terms){
+		        alloc0 = alloc_term(null, in0, func_alloc.ln);
 		        alloc.inlinks.Add(alloc0);
 		    }
 		    alloc_fts.Add(alloc);
@@ -1045,7 +1045,7 @@ namespace BELVIFEN
 
 		public LinkFT alloc_error(Terms terms)
 		{
-		    errors.Add(terms.line_idx, String.Format("cannot allocate ({0})", terms));
+		    errors.Add(terms.ln, String.Format("cannot allocate ({0})", terms));
 		    return null;
 		}
 

@@ -242,8 +242,8 @@ namespace BELVIFEN
 				val >>= st_right;
 			}
 
-			// A bare not/notnot without a reduction uses code 6, which matches no case below, so
-			// the value passes straight to the not/notnot step.
+			// A bare not/notnot without a reduction uses code 6 (ope_or): the value is reduced to
+			// 0/1 first, then the not/notnot step applies.
 			int ope2 = ( (not || notnot) && ope == 0 ) ? 6 : ope;
 			switch( ope2 ){
 				case Module.ope_and:
@@ -554,6 +554,13 @@ namespace BELVIFEN
 		public void set_unsigned()
 		{
 			_force_unsigned = true;
+		}
+		/* end of method */
+
+		// a non-negative operand is zero-extended by one bit before a signed multiply
+		public bool is_need_signed()
+		{
+			return !sd;
 		}
 		/* end of method */
 

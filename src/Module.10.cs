@@ -268,7 +268,7 @@ namespace BELVIFEN {
                     if(inv) {
                         s2.invert_not();
                     }
-                    mod_node((int)fn.ifte,@out,v1,s2);
+                    mod_node(Node.CONCAT,@out,v1,s2);
                 } else {
                     // With no in1 the result is only the one flag bit, 0..1, or -1..0 when signed.
                     @out.maximum = sd ? 0: 1;

@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
+using Op = BELVIFEN.Node;
 
 namespace BELVIFEN
 {
@@ -264,16 +265,16 @@ namespace BELVIFEN
                 return link._nan;
             }
 
-            // Only when both overflow and underflow are live is an adder built, combining them
+            // Only when both overflow and underflow are live is an AND built, combining them
             // into one NaN signal.
             if (link._of != null && 
                 (link._of.width != 0 || link._of.bias != 0)
                 && link._uf != null && 
                 (link._uf.width != 0 || link._uf.bias != 0))
             {
-                // _nan = _of + _uf
+                // _nan = _of & _uf
                 link._nan = new Wire(link.name + "_nan", this);
-                mod_node(Op.ADD, link._nan, mod_wire(link._of), mod_wire(link._uf));
+                mod_node(Op.AND, link._nan, mod_wire(link._of), mod_wire(link._uf));
                 link._nan.set_prop(true, 0, 1, 0);
                 return link._nan;
             }

@@ -7,6 +7,9 @@ namespace BELVIFEN
 {
 	public partial class Module
 	{
+		// reduction codes of ModWire.ope (0: none)
+		public const int ope_and = Node.AND, ope_or = Node.OR, ope_ex_or = Node.XOR;
+
 		private string _name;
 
 		private int _id, _tmp_idx;

@@ -292,6 +292,7 @@ namespace BELVIFEN {
 		public Terms terms;
 		public FuncAlloc func_alloc;
 		public Var var;
+		public LinkFT link;		// leaf of the older FuncTree parser
 		public Ope ope;
 		public int ln;
 

@@ -230,9 +230,9 @@ namespace BELVIFEN
             {
                 if (ap.name == this.name)
                     continue;
-                // search returns null for a standard function name, so this dereference assumes
-                // every call here names a user function in scope.
-                if (search(ap.name).rec_check(alloc_names, list, errors))
+                // search returns null for a standard function name, which calls no procedure.
+                Proc callee = search(ap.name);
+                if (callee != null && callee.rec_check(alloc_names, list, errors))
                     return true;
             }
             return false;

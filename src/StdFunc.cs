@@ -10,6 +10,7 @@ namespace BELVIFEN{
 		string _name;
 		List<string>	_invar_names;
 		List<string>	_outvar_names;
+		Coder	_coder;
 
 		public StdFunc(string name, int incnt, int outcnt)
 		{
@@ -59,6 +60,12 @@ namespace BELVIFEN{
 		{
 			get { return _outvar_names; }
 			set { _outvar_names = value; }
+		}
+
+		public Coder coder
+		{
+			get { return _coder; }
+			set { _coder = value; }
 		}
 
 	}

@@ -57,7 +57,7 @@ public class TokenClass {
         ret += "\r\n right_wires: ";
         foreach (ModWire _wire in _right_wires) {
             wire = _wire;
-            ret += string.Format("{0}({1}, {2}) ", wire.wire.name, wire.ex_left, wire.ex_right);
+            ret += string.Format("{0}({1}, {2}) ", wire.wire.name, wire.lg_left - wire.st_left, wire.lg_right - wire.st_right);
         }
         return ret;
     }
@@ -262,10 +262,10 @@ public class TokenClass {
         bool not, minus;
         long ret, x, y;
         long width_min, width_max;
-        not = (mod_wire != null && mod_wire.uop != null && mod_wire.uop.IndexOf("~") >= 0) ? true : false;
-        minus = (mod_wire != null && mod_wire.uop != null && mod_wire.uop.IndexOf("-") >= 0) ? true: false;
+        not = false; // ModWire.eval applies its own not and neg
+        minus = (mod_wire != null && mod_wire.neg) ? true: false;
         if (mod_wire.wire == null) {
-            ret = (minus) ? -mod_wire.const_val: mod_wire.const_val;
+            ret = (minus) ? -mod_wire.value: mod_wire.value;
             _value = (int)ret;
             _sd = (ret < 0) ? true: false;
             width_max = (0 > ret) ? 0: ret;
@@ -276,10 +276,10 @@ public class TokenClass {
             }
             x = _value;
         } else {
-            x = (minus) ? -ModWire.value(mod_wire, list): ModWire.value(mod_wire, list);
+            x = mod_wire.eval(list);
             _value = (int)x;
             _sd = (! mod_wire.wire.sd && ! minus)? false: true;
-            _width = (mod_wire.ope == "") ? mod_wire.wire.width + mod_wire.ex_left + mod_wire.ex_right: 1;
+            _width = mod_wire.mod_width;
             if (not) {
                 _value = (_value == 0) ? 1: 0;
             }

@@ -25,7 +25,63 @@ namespace BELVIFEN{
 
 		static public string[] src_lines;
 
-		static public StdFunc[] std_funcs;
+		// Standard functions: name, input count, output count and coder. The names with a leading
+		// '_' and "let" are the ones Proc allocates for operators; the others are called by name.
+		static public StdFunc[] std_funcs = {
+			new StdFunc("inport", 1, 1){ coder = Coders.inport_coder },
+			new StdFunc("outport", 1, 1){ coder = Coders.outport_coder },
+			new StdFunc("let", 1, 1){ coder = Coders.let_coder },
+			new StdFunc("_let", 1, 1){ coder = Coders.let_coder },
+			new StdFunc("_neg", 1, 1){ coder = Coders.neg_coder },
+			new StdFunc("_add", 2, 1){ coder = Coders.add_coder },
+			new StdFunc("_sub", 2, 1){ coder = Coders.sub_coder },
+			new StdFunc("_neg_add", 2, 1){ coder = Coders.neg_add_coder },
+			new StdFunc("_neg_sub", 2, 1){ coder = Coders.neg_sub_coder },
+			new StdFunc("_mul", 2, 1){ coder = Coders.mul_coder },
+			new StdFunc("_mull", 2, 1){ coder = Coders.mull_coder },
+			new StdFunc("_div", 2, 1){ coder = Coders.div_coder },
+			new StdFunc("_pow", 2, 1){ coder = Coders.power_coder },
+			new StdFunc("_if", 3, 1){ coder = Coders.if_coder },
+			new StdFunc("_and", 2, 1){ coder = Coders.and_coder },
+			new StdFunc("_or", 2, 1){ coder = Coders.or_coder },
+			new StdFunc("_exor", 2, 1){ coder = Coders.exor_coder },
+			new StdFunc("_not", 1, 1){ coder = Coders.not_coder },
+			new StdFunc("_notnot", 1, 1){ coder = Coders.notnot_coder },
+			new StdFunc("_signot", 1, 1){ coder = Coders.signot_coder },
+			new StdFunc("_signotnot", 1, 1){ coder = Coders.signotnot_coder },
+			new StdFunc("_eq", 2, 1){ coder = Coders.eq_coder },
+			new StdFunc("_ne", 2, 1){ coder = Coders.ne_coder },
+			new StdFunc("_lt", 2, 1){ coder = Coders.lt_coder },
+			new StdFunc("_le", 2, 1){ coder = Coders.le_coder },
+			new StdFunc("_gt", 2, 1){ coder = Coders.gt_coder },
+			new StdFunc("_ge", 2, 1){ coder = Coders.ge_coder },
+			new StdFunc("mod", 9, 1){ coder = Coders.mod_coder },
+			new StdFunc("shl_all", 2, 1){ coder = Coders.shl_all_coder },
+			new StdFunc("shr_all", 2, 1){ coder = Coders.shr_all_coder },
+			new StdFunc("shl_pos", 2, 1){ coder = Coders.shl_pos_coder },
+			new StdFunc("shr_pos", 2, 1){ coder = Coders.shr_pos_coder },
+			new StdFunc("shl_neg", 2, 1){ coder = Coders.shl_neg_coder },
+			new StdFunc("shr_neg", 2, 1){ coder = Coders.shr_neg_coder },
+			new StdFunc("toint2", 1, 1){ coder = Coders.toint2_coder },
+			new StdFunc("link_mul", 2, 1){ coder = Coders.link_mul_coder },
+			new StdFunc("norm_us", 1, 1){ coder = Coders.norm_us_coder },
+			new StdFunc("div2", 2, 2){ coder = Coders.div2_coder },
+			new StdFunc("sqrt", 1, 1){ coder = Coders.sqrt_coder },
+			new StdFunc("sqrt2", 2, 1){ coder = Coders.sqrt2_coder },
+			new StdFunc("toctn", 1, 1){ coder = Coders.toctn_coder },
+			new StdFunc("tounc", 1, 1){ coder = Coders.tounc_coder },
+			new StdFunc("toint", 1, 1){ coder = Coders.toint_coder },
+			new StdFunc("nan", 1, 1){ coder = Coders.nan_coder },
+			new StdFunc("of", 1, 1){ coder = Coders.of_coder },
+			new StdFunc("uf", 1, 1){ coder = Coders.uf_coder },
+			new StdFunc("clip", 1, 1){ coder = Coders.clip_coder },
+			new StdFunc("reduce", 1, 1){ coder = Coders.reduce_coder },
+			new StdFunc("reduce2", 2, 1){ coder = Coders.reduce2_coder },
+			new StdFunc("tofix", 2, 1){ coder = Coders.tofix_coder },
+			new StdFunc("fullfix", 1, 1){ coder = Coders.fullfix_coder },
+			new StdFunc("power2", 2, 5){ coder = Coders.power2_coder },
+			new StdFunc("norm", 2, 1){ coder = Coders.norm_coder },
+		};
 
 		//--------------------------------------------------------------
 		static public int classify_token(string str)
@@ -164,6 +220,11 @@ namespace BELVIFEN{
 				z = z*_base;
 			}
 			return z;
+		}
+
+		static public ulong conv_su(long val)
+		{
+			return (ulong)val;
 		}
 
 		static public long ex_val(long val, int ex_right, Module module)

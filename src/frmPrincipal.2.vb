@@ -114,6 +114,7 @@ Partial Public Class frmPrincipal
                 End If
             End If
 
+            Me.PerguntarFechamento = True
             ChamaMetodo(Recado)
         Catch ex As Exception
             MsgBox(Err.Description)
@@ -137,6 +138,43 @@ Partial Public Class frmPrincipal
             connectDone.Set()
         Catch ex As Exception
             MsgBox("Erro funçao ConnectCallback: " & Err.Description)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Conecta na catraca em cfg.IP_Catraca (cad_dono) e na porta My.Settings.Porta_Catraca.
+    ''' Sem conexão em 5 segundos mostra tolConectarCatraca.
+    ''' </summary>
+    Public Function Conectar_Catraca() As Boolean
+        Try
+            connectDone = New ManualResetEvent(False)
+            sendDone = New ManualResetEvent(False)
+            client = New Socket(System.Net.Sockets.AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            client.BeginConnect(cfg.IP_Catraca, My.Settings.Porta_Catraca, New AsyncCallback(AddressOf ConnectCallback), client)
+            Conectado = connectDone.WaitOne(5000)
+            If Not Conectado Then client.Close()
+        Catch ex As Exception
+            Conectado = False
+        End Try
+        tolConectarCatraca.Visible = Not Conectado
+        Return Conectado
+    End Function
+
+    ''' <summary>
+    ''' Contagem regressiva em tolRelogio; ao chegar a zero tira a foto, volta ao recado e
+    ''' recomeça do intervalo.
+    ''' </summary>
+    Private Sub tmrRelogio_Tick(sender As Object, e As EventArgs) Handles tmrRelogio.Tick
+        Try
+            If Val(tolRelogio.Text) > 1 Then
+                tolRelogio.Text = Val(tolRelogio.Text) - 1
+            Else
+                tolRelogio.Text = Intervalo_Relogio
+                Imagem.ImageLocation = ""
+                ChamaMetodo(Recado)
+            End If
+        Catch ex As Exception
+
         End Try
     End Sub
 

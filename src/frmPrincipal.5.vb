@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports System.Threading
 
 Namespace BELVIFEN
 Partial Public Class frmPrincipal
@@ -19,6 +20,53 @@ Partial Public Class frmPrincipal
     Private Continuar As Boolean
 
     Private CodigoCatraca8x As String
+
+    Private State As New SocketClass
+    Private quantBytesRec As Integer
+    Private response As String
+    Private idxByte As Integer
+    Private preCommand As String
+    Private i As Integer
+    Private Conectado As Boolean
+
+    ''' <summary>
+    ''' Mostra o texto em lblMensagem; chamada da thread EsperaDigital passa pelo Delegando.
+    ''' </summary>
+    Public Sub ChamaMetodo(ByVal texto As String)
+        If lblMensagem.InvokeRequired Then
+            lblMensagem.Invoke(New Delegando(AddressOf ChamaMetodo), texto)
+        Else
+            lblMensagem.Text = texto
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Mostra ou esconde tolLiberarAluno (aluno com mensalidade em atraso).
+    ''' </summary>
+    Public Sub HabilitaBotao(ByVal Visibilidade As Boolean)
+        If ToolStrip1.InvokeRequired Then
+            ToolStrip1.Invoke(New HabilitandoBotao(AddressOf HabilitaBotao), Visibilidade)
+        Else
+            tolLiberarAluno.Visible = Visibilidade
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Thread do segundo relógio: depois do intervalo do relógio tira a foto e volta ao recado.
+    ''' </summary>
+    Public Sub LimparFoto()
+        Try
+            Thread.Sleep(My.Settings.Intervalo_Relogio * 1000)
+            Imagem.Invoke(New Delegando(AddressOf MostraFoto), "")
+            ChamaMetodo(Recado)
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+    Private Sub MostraFoto(ByVal Caminho As String)
+        Imagem.ImageLocation = Caminho
+    End Sub
 
     Private Sub Button1_Click_1(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button1.Click
         Dim Conn As New SqlConnection(StringConexao)

@@ -1,6 +1,22 @@
 Namespace BELVIFEN
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class frmPrincipal
     Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
 
     'NOTE: The following procedure is required by the Windows Form Designer
     'It can be modified using the Windows Form Designer.  
@@ -49,6 +65,7 @@ Partial Class frmPrincipal
         Me.ToolStripButton5 = New System.Windows.Forms.ToolStripButton()
         Me.tolTarefaAtual = New System.Windows.Forms.ToolStripButton()
         Me.Button1 = New System.Windows.Forms.Button()
+        Me.Imagem = New System.Windows.Forms.PictureBox()
         Me.ContextMenuStrip1.SuspendLayout
         Me.ToolStrip1.SuspendLayout
         Me.SuspendLayout
@@ -365,11 +382,21 @@ Partial Class frmPrincipal
         Me.Button1.UseVisualStyleBackColor = true
         Me.Button1.Visible = false
         '
+        'Imagem
+        '
+        Me.Imagem.Location = New System.Drawing.Point(0, 83)
+        Me.Imagem.Name = "Imagem"
+        Me.Imagem.Size = New System.Drawing.Size(200, 216)
+        Me.Imagem.SizeMode = System.Windows.Forms.PictureBoxSizeMode.Zoom
+        Me.Imagem.TabIndex = 263
+        Me.Imagem.TabStop = false
+        '
         'frmPrincipal
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(8!, 16!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(1029, 711)
+        Me.Controls.Add(Me.Imagem)
         Me.Controls.Add(Me.Button1)
         Me.Controls.Add(Me.ToolStrip1)
         Me.Controls.Add(Me.lstTreinos)
@@ -390,6 +417,7 @@ Partial Class frmPrincipal
 
 End Sub
     Friend WithEvents lblMensagem As Label
+    Friend WithEvents Imagem As PictureBox
     Friend WithEvents ContextMenuStrip1 As ContextMenuStrip
     Friend WithEvents ExecutarTarefaToolStripMenuItem As ToolStripMenuItem
     Friend WithEvents ToolStripMenuItem1 As ToolStripSeparator

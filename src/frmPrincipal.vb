@@ -42,7 +42,7 @@ Partial Public Class frmPrincipal
     ''' Size and position are saved before the exit question, so they are stored even when the close
     ''' is then cancelled. Any exception is swallowed and the close goes ahead.
     ''' </summary>
-    Private Sub frmPrincipal_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs)
+    Private Sub frmPrincipal_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Try
             Dim SQL As String
             Dim Mens As String
@@ -94,7 +94,7 @@ Partial Public Class frmPrincipal
         End Try
     End Sub
 
-    Private Sub frmPrincipal_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+    Private Sub frmPrincipal_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         Try
             ' Escape goes through Close, so the same save and confirm steps run.
             If e.KeyCode = Keys.Escape Then Me.Close()
@@ -104,7 +104,7 @@ Partial Public Class frmPrincipal
     End Sub
 
 
-    Private Sub frmPrincipal_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub frmPrincipal_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             Dim Resultado As String
 

@@ -46,8 +46,7 @@ Namespace My
         
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("C:\Pagamento\CNAB"),  _
-         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ApplicationFolder)>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("C:\Pagamento\CNAB")>  _
         Public ReadOnly Property CNAB() As String
             Get
                 Return CType(Me("CNAB"),String)
@@ -76,8 +75,7 @@ Namespace My
         
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("C:\Backup"),  _
-         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ApplicationFolder)>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("C:\Backup")>  _
         Public ReadOnly Property pasta_back_up() As String
             Get
                 Return CType(Me("pasta_back_up"),String)
@@ -86,8 +84,7 @@ Namespace My
         
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("C:\Backup"),  _
-         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ApplicationFolder)>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("C:\Backup")>  _
         Public ReadOnly Property pasta_CadastraBio() As String
             Get
                 Return CType(Me("pasta_CadastraBio"),String)
@@ -96,8 +93,7 @@ Namespace My
         
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("C:\Backup"),  _
-         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ApplicationFolder)>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("C:\Backup")>  _
         Public ReadOnly Property pasta_digitais() As String
             Get
                 Return CType(Me("pasta_digitais"),String)
@@ -106,8 +102,7 @@ Namespace My
         
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("C:\Backup"),  _
-         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ApplicationFolder)>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("C:\Backup")>  _
         Public ReadOnly Property pasta_fotos() As String
             Get
                 Return CType(Me("pasta_fotos"),String)
@@ -116,8 +111,7 @@ Namespace My
         
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("C:\Backup"),  _
-         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ApplicationFolder)>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("C:\Backup")>  _
         Public ReadOnly Property pasta_ICoder() As String
             Get
                 Return CType(Me("pasta_ICoder"),String)
@@ -126,11 +120,127 @@ Namespace My
         
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("C:\Backup"),  _
-         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ApplicationFolder)>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("C:\Backup")>  _
         Public ReadOnly Property pasta_silhuetas() As String
             Get
                 Return CType(Me("pasta_silhuetas"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("1")>  _
+        Public ReadOnly Property ID_Catraca() As Integer
+            Get
+                Return CType(Me("ID_Catraca"),Integer)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public ReadOnly Property StringConexao() As String
+            Get
+                Return CType(Me("StringConexao"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public ReadOnly Property PastaServidor() As String
+            Get
+                Return CType(Me("PastaServidor"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("1")>  _
+        Public ReadOnly Property Qtd_Catracas() As Integer
+            Get
+                Return CType(Me("Qtd_Catracas"),Integer)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public ReadOnly Property Botao_Liberar_Catraca() As Boolean
+            Get
+                Return CType(Me("Botao_Liberar_Catraca"),Boolean)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public ReadOnly Property Botao_Para_Liberar_Aluno_Em_Atraso() As Boolean
+            Get
+                Return CType(Me("Botao_Para_Liberar_Aluno_Em_Atraso"),Boolean)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public ReadOnly Property Segundo_Relogio() As Boolean
+            Get
+                Return CType(Me("Segundo_Relogio"),Boolean)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public ReadOnly Property Ativar_Relogio() As Boolean
+            Get
+                Return CType(Me("Ativar_Relogio"),Boolean)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("30")>  _
+        Public ReadOnly Property Intervalo_Relogio() As Integer
+            Get
+                Return CType(Me("Intervalo_Relogio"),Integer)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public ReadOnly Property Mostrar_Relogio() As Boolean
+            Get
+                Return CType(Me("Mostrar_Relogio"),Boolean)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public ReadOnly Property Mostrar_Local() As Boolean
+            Get
+                Return CType(Me("Mostrar_Local"),Boolean)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Local")>  _
+        Public ReadOnly Property Nome_Local() As String
+            Get
+                Return CType(Me("Nome_Local"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("3000")>  _
+        Public ReadOnly Property Porta_Catraca() As Integer
+            Get
+                Return CType(Me("Porta_Catraca"),Integer)
             End Get
         End Property
     End Class

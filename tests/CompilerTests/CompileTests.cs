@@ -1,0 +1,82 @@
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Windows.Forms;
+using BELVIFEN;
+using Xunit;
+
+namespace CompilerTests
+{
+    // The Compile job behind the licence check: mhdl_text is set and compile1 runs, as
+    // button5_Click does once the licence test has passed.
+    public class CompileTests
+    {
+        static Form1 Compile(string source)
+        {
+            Form1 form = new Form1();
+            form.Show();
+            form.mhdl_text = source;
+            form.compile1();
+            return form;
+        }
+
+        // read as Open reads a file: each line ends in CRLF
+        static string Example(string name)
+        {
+            string path = Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, name);
+            return string.Concat(File.ReadAllLines(path).Select(l => l + "\r\n"));
+        }
+
+        static string[] ErrorList(Form1 form)
+        {
+            ListBox box = (ListBox)typeof(Form1).GetField("listBox1", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(form);
+            return box.Items.Cast<object>().Select(o => o.ToString()).ToArray();
+        }
+
+        [Fact]
+        public void Adder_GivesFuncNodeAndVerilogViews()
+        {
+            Form1 form = Compile(Example("adder.mhdl"));
+
+            Assert.Empty(ErrorList(form));
+            Assert.Contains("inports: a b", Form1.func_text);
+            Assert.Contains("outports: s", Form1.func_text);
+            Assert.Contains("( s ) = _add( a b )", Form1.func_text);
+            Assert.Contains("s = {1'd0, a} + {1'd0, b}", form.node_text);
+            Assert.Contains("input [7:0] a,", form.vlog_text);
+            Assert.Contains("input [7:0] b,", form.vlog_text);
+            Assert.Contains("output [8:0] s);", form.vlog_text);
+            Assert.Contains("assign s = {1'd0, a} + {1'd0, b};", form.vlog_text);
+        }
+
+        [Fact]
+        public void Call_CompilesProcedureIntoSubmodule()
+        {
+            Form1 form = Compile(Example("call.mhdl"));
+
+            Assert.Empty(ErrorList(form));
+            Assert.Matches(@"\tsq_\d+ u\d+\(\.v\(x\), \.sq\(_var0\)\);", form.vlog_text);
+            Assert.Matches(@"module sq_\d+\(\r\n\tinput \[3:0\] v,", form.vlog_text);
+            Assert.Contains("assign sq = v * v;", form.vlog_text);
+        }
+
+        [Fact]
+        public void Recursion_IsReportedInErrorList()
+        {
+            Form1 form = Compile(Example("rec.mhdl"));
+
+            Assert.Contains("line(4): f1 called recursivly", ErrorList(form));
+            Assert.Equal("", form.vlog_text);
+        }
+
+        [Fact]
+        public void CallWithWrongInputCount_IsReported()
+        {
+            Form1 form = Compile("#nonstop\r\n#inport x man(0,15,0)\r\n#inport y man(0,15,0)\r\n"
+                + "z = sq(x, y)\r\nsq(v)\r\n    sq = v * v\r\n");
+
+            Assert.Contains("line(3): number of inlinks(2) not match inports(1) of function(sq)", ErrorList(form));
+            Assert.Equal("", form.vlog_text);
+        }
+    }
+}
