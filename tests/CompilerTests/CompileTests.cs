@@ -5,6 +5,9 @@ using System.Windows.Forms;
 using BELVIFEN;
 using Xunit;
 
+// Form1 is a WinForms window; Mono's WinForms does not bear windows made on two threads at once.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace CompilerTests
 {
     // The Compile job behind the licence check: mhdl_text is set and compile1 runs, as
