@@ -13,10 +13,7 @@ namespace BELVIFEN {
 	/// Cancel leaves no entry, so the compile stops.
 	/// </summary>
 	public class EntryEditor : Form {
-		private Proc root;
 		private CompileCommons compile_commons;
-		private Eiviron eiviron;
-		private IndentedList list;
 		private List<Proc> procs;
 		private ComboBox entry_box;
 		private Panel inport_panel;
@@ -25,10 +22,7 @@ namespace BELVIFEN {
 		private Button cancel_button;
 
 		public EntryEditor(Proc root, CompileCommons compile_commons, Eiviron eiviron, IndentedList list) {
-			this.root = root;
 			this.compile_commons = compile_commons;
-			this.eiviron = eiviron;
-			this.list = list;
 			Text = "Entry";
 			ClientSize = new Size(480, 360);
 			FormBorderStyle = FormBorderStyle.FixedDialog;
@@ -139,7 +133,6 @@ namespace BELVIFEN {
 			compile_commons.entry = entry.name;
 			compile_commons.proc_entry = entry;
 			compile_commons.set_inports(entry);
-			list.Add(string.Format("entry({0}) set by the entry editor", entry.name));
 			DialogResult = DialogResult.OK;
 			Close();
 		}
