@@ -128,9 +128,9 @@ Public Module Modulo
     End Function
 
     ''' <summary>
-    ''' Treino do pacote funcional (id_exercicio de cad_modelo_dia_semana). Pacote novo começa
-    ''' pelo primeiro treino; senão vem o seguinte a treino_atual e, depois do último, volta ao
-    ''' primeiro somando uma repetição.
+    ''' Treino do pacote funcional (id_exercicio de cad_modelo_dia_semana, ativos e não de
+    ''' patologia, como lstTreinos). Pacote novo começa pelo primeiro treino; senão vem o seguinte
+    ''' a treino_atual e, depois do último, volta ao primeiro somando uma repetição.
     ''' </summary>
     Public Function Retorna_Treino_Pacote_Funcional(ByVal Cod_Cli As Integer, ByVal PacoteNovo As Boolean) As String
         Dim cn As New SqlConnection(StringConexao)
@@ -138,7 +138,7 @@ Public Module Modulo
             Dim cmd As SqlCommand
             cn.Open()
             If Not PacoteNovo Then
-                cmd = New SqlCommand("select min(id_exercicio) from cad_modelo_dia_semana where ativo = 1 and id_exercicio > (select treino_atual from cad_clientes_controle_treino where cod_cli = @cod_cli)", cn)
+                cmd = New SqlCommand("select min(id_exercicio) from cad_modelo_dia_semana where ativo = 1 and especifico_patologia = 0 and id_exercicio > (select treino_atual from cad_clientes_controle_treino where cod_cli = @cod_cli)", cn)
                 cmd.Parameters.AddWithValue("@cod_cli", Cod_Cli)
                 Dim Treino As Object = cmd.ExecuteScalar()
                 If Treino IsNot Nothing AndAlso Not IsDBNull(Treino) Then Return Treino.ToString
@@ -152,7 +152,7 @@ Public Module Modulo
         Finally
             cn.Close()
         End Try
-        Return Retorna_Consulta("select min(id_exercicio) from cad_modelo_dia_semana where ativo = 1", "")
+        Return Retorna_Consulta("select min(id_exercicio) from cad_modelo_dia_semana where ativo = 1 and especifico_patologia = 0", "")
     End Function
 
     ''' <summary>

@@ -247,6 +247,246 @@ Partial Public Class frmPrincipal
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Monta o quadro como EsperaDigital (STX, tamanho, 0, dados, checksum, ETX) e o envia à
+    ''' catraca. Indice é o da catraca comum ("00" comandos, "11" liberação); na 8x vale o código
+    ''' que ela mandou.
+    ''' </summary>
+    Private Sub Envia_Catraca(ByVal Indice As String, ByVal Comando As String)
+        If Catraca8x And CodigoCatraca8x <> "" Then Indice = CodigoCatraca8x
+        Dim frame1 As String = Indice & Comando
+        preCommand = ""
+        Dim preCommand2 As String = ""
+        preCommand2 += Chr(&H2)
+        preCommand += Chr(frame1.Length)
+        preCommand += Chr(&H0) ' lenght High
+        preCommand += frame1 ' dados - Comando (tudo em maiusculo)
+        Dim checksum As Byte = calcCheckSumString(preCommand) ' checksum
+        preCommand2 += preCommand
+        preCommand2 += Convert.ToChar(checksum)
+        preCommand2 += Chr(&H3)
+        Send(client, preCommand2) ' envia via texto
+    End Sub
+
+    Private Sub tolConectarCatraca_Click(sender As Object, e As EventArgs) Handles tolConectarCatraca.Click
+        Try
+            If Conectar_Catraca() Then
+                Dim myThread As Thread
+                myThread = New Thread(AddressOf EsperaDigital)
+                myThread.Start()
+                ChamaMetodo(Recado)
+            Else
+                MsgBox("Nâo foi possivel conectar com a catraca", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly)
+            End If
+        Catch ex As Exception
+            MsgBox(Err.Description)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Liberação manual, sem aluno: cfg.Cod_Cli fica 0 para o giro que vem depois não gravar
+    ''' visita.
+    ''' </summary>
+    Private Sub tolLiberarCatraca_Click(sender As Object, e As EventArgs) Handles tolLiberarCatraca.Click
+        Try
+            cfg.Cod_Cli = 0
+            Envia_Catraca("11", "+REON+00+1]10]Acesso liberado!]")
+            ChamaMetodo("Catraca liberada manualmente")
+        Catch ex As Exception
+            MsgBox(Err.Description)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Libera o aluno barrado por mensalidade vencida (cfg.Cod_Cli). A visita é gravada aqui como
+    ''' liberação manual, antes do envio, e o giro que vem depois não grava outra.
+    ''' </summary>
+    Private Sub tolLiberarAluno_Click(sender As Object, e As EventArgs) Handles tolLiberarAluno.Click
+        Try
+            Grava_Frequencia(1)
+            ChamaMetodo(cfg.Nome_Cli & vbNewLine & "Liberado manualmente")
+            cfg.Cod_Cli = 0
+            Envia_Catraca("11", "+REON+00+1]10]Acesso liberado!]")
+            HabilitaBotao(False)
+        Catch ex As Exception
+            MsgBox(Err.Description)
+        End Try
+    End Sub
+
+    ' Sentidos: 1 entrada, 2 saída, 3 ambos, 30 bloqueia (o mesmo código da negação).
+    Private Sub LiberarParaADireitaToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles LiberarParaADireitaToolStripMenuItem.Click
+        cfg.Cod_Cli = 0
+        Envia_Catraca("11", "+REON+00+1]10]Liberado para entrar]")
+    End Sub
+
+    Private Sub LiberarParaAEsquerdaToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles LiberarParaAEsquerdaToolStripMenuItem.Click
+        cfg.Cod_Cli = 0
+        Envia_Catraca("11", "+REON+00+2]10]Liberado para sair]")
+    End Sub
+
+    Private Sub LiberarAmbosOsLadosToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles LiberarAmbosOsLadosToolStripMenuItem.Click
+        cfg.Cod_Cli = 0
+        Envia_Catraca("11", "+REON+00+3]10]Liberado]")
+    End Sub
+
+    Private Sub BloquearAmbosOsLadosToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles BloquearAmbosOsLadosToolStripMenuItem.Click
+        Envia_Catraca("11", "+REON+00+30]10]Bloqueado]")
+    End Sub
+
+    ''' <summary>
+    ''' Acerta o relógio da catraca pelo do computador. O botão FACE (oculto) tem o mesmo ícone
+    ''' de relógio e faz o mesmo.
+    ''' </summary>
+    Private Sub AcertarDataEHoraToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles AcertarDataEHoraToolStripMenuItem.Click, ToolStripButton5.Click
+        Envia_Catraca("00", "+EH+00+" & Format(Now, "dd/MM/yy HH:mm:ss") & "]00/00/00]00/00/00")
+        ChamaMetodo("Data e hora da catraca: " & Format(Now, "dd/MM/yyyy HH:mm"))
+    End Sub
+
+    ''' <summary>
+    ''' Põe no display da catraca o nome da academia (cad_dono.nomeproprietario).
+    ''' </summary>
+    Private Sub ToolStripMenuItem5_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItem5.Click
+        Envia_Catraca("00", "+EC+00+MENSAGEM_PADRAO[" & cfg.NomeProprietario & "]")
+        ChamaMetodo("Nome no display da catraca: " & cfg.NomeProprietario)
+    End Sub
+
+    ''' <summary>
+    ''' Apaga biometrias na catraca depois de confirmar. Funcao "ED" (digital) ou "EF" (face) vai
+    ''' em Funcoes.ApagaDigital; a resposta (01+ED+000 ou 026) é tratada em EsperaDigital, que
+    ''' mostra cfg.Cod_Cli e cfg.Nome_Cli.
+    ''' </summary>
+    Private Sub Apaga_Na_Catraca(ByVal Funcao As String, ByVal Parametro As String, ByVal Descricao As String)
+        Try
+            If MsgBox("Confirma apagar " & Descricao.ToLower & " da catraca?", vbYesNo + vbQuestion) <> vbYes Then Exit Sub
+            cfg.Cod_Cli = 0
+            cfg.Nome_Cli = Descricao
+            Funcoes.ApagaDigital = Funcao
+            ExecutandoTarefaParalela = True
+            Envia_Catraca("00", "+" & Funcao & "+00+" & Parametro)
+        Catch ex As Exception
+            MsgBox(Err.Description)
+        End Try
+    End Sub
+
+    Private Sub ApagarDigitaisToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ApagarDigitaisToolStripMenuItem.Click
+        Apaga_Na_Catraca("ED", "T]", "TODAS AS DIGITAIS")
+    End Sub
+
+    Private Sub ApagarTodasAsFacesToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ApagarTodasAsFacesToolStripMenuItem.Click
+        Apaga_Na_Catraca("EF", "T]", "TODAS AS FACES")
+    End Sub
+
+    Private Sub Apagar500BiometriasMaisAntigasToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles Apagar500BiometriasMaisAntigasToolStripMenuItem.Click
+        Apaga_Na_Catraca("ED", "A]500", "AS 500 BIOMETRIAS MAIS ANTIGAS")
+    End Sub
+
+    Private Sub ApagarUmaBiometriaToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ApagarUmaBiometriaToolStripMenuItem.Click
+        Try
+            Dim Codigo As String = InputBox("Código do aluno:", "Apagar uma biometria")
+            If Not Valida_Numero(Codigo) Then Exit Sub
+            cfg.Cod_Cli = Codigo
+            Pega_Dados_Cliente()
+            Funcoes.ApagaDigital = "ED"
+            ExecutandoTarefaParalela = True
+            Envia_Catraca("00", "+ED+00+D]" & cfg.Cod_Cli.ToString)
+        Catch ex As Exception
+            MsgBox(Err.Description)
+        End Try
+    End Sub
+
+    ' Tarefa pendente (mov_funcao_sf) mostrada em tolTarefaAtual: "CB" cadastrar digital, "RD" ler
+    ' digital, "ED" apagar digital, "EF" apagar face.
+    Private TarefaFuncao As String = ""
+    Private TarefaCodCli As Integer
+
+    Private Sub tolVerificarTarefas_Click(sender As Object, e As EventArgs) Handles tolVerificarTarefas.Click
+        Dim cn As New SqlConnection(StringConexao)
+        Try
+            TarefaFuncao = ""
+            Dim cmd As New SqlCommand("select top 1 funcao, cod_cli from mov_funcao_sf where id_catraca = @id_catraca", cn)
+            cmd.Parameters.AddWithValue("@id_catraca", My.Settings.ID_Catraca)
+            cmd.Connection.Open()
+            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
+            If dr.Read Then
+                TarefaFuncao = dr("funcao").ToString
+                TarefaCodCli = dr("cod_cli")
+            End If
+            dr.Close()
+            If TarefaFuncao = "" Then
+                tolTarefaAtual.Visible = False
+                ChamaMetodo("Nenhuma tarefa para esta catraca")
+                Exit Sub
+            End If
+            Select Case TarefaFuncao
+                Case "CB" : tolTarefaAtual.Text = "Cadastrar digital"
+                Case "RD" : tolTarefaAtual.Text = "Ler digital"
+                Case "ED" : tolTarefaAtual.Text = "Apagar digital"
+                Case "EF" : tolTarefaAtual.Text = "Apagar face"
+                Case Else : tolTarefaAtual.Text = TarefaFuncao
+            End Select
+            tolTarefaAtual.Text &= ": " & TarefaCodCli.ToString
+            tolTarefaAtual.Visible = True
+            ChamaMetodo("Tarefa: " & tolTarefaAtual.Text)
+        Catch ex As Exception
+            MsgBox(Err.Description)
+        Finally
+            cn.Close()
+        End Try
+    End Sub
+
+    Private Sub tolTarefaAtual_Click(sender As Object, e As EventArgs) Handles tolTarefaAtual.Click
+        ContextMenuStrip1.Show(ToolStrip1, New Point(tolTarefaAtual.Bounds.Left, tolTarefaAtual.Bounds.Bottom))
+    End Sub
+
+    ''' <summary>
+    ''' Envia o comando da tarefa; a resposta da catraca é tratada em EsperaDigital
+    ''' (ExecutandoTarefaParalela), que também apaga a tarefa de mov_funcao_sf.
+    ''' </summary>
+    Private Sub ExecutarTarefaToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ExecutarTarefaToolStripMenuItem.Click
+        Try
+            If TarefaFuncao = "" Then Exit Sub
+            cfg.Cod_Cli = TarefaCodCli
+            Pega_Dados_Cliente()
+            ExecutandoTarefaParalela = True
+            Select Case TarefaFuncao
+                Case "CB"
+                    Envia_Catraca("00", "+ECAR+00+1+I[" & cfg.Cod_Cli.ToString & "[")
+                Case "RD"
+                    Envia_Catraca("00", "+RD+00+D]" & cfg.Cod_Cli.ToString)
+                Case "ED", "EF"
+                    Funcoes.ApagaDigital = TarefaFuncao
+                    Envia_Catraca("00", "+" & TarefaFuncao & "+00+D]" & cfg.Cod_Cli.ToString)
+                Case Else
+                    ExecutandoTarefaParalela = False
+            End Select
+            ChamaMetodo("Executando: " & tolTarefaAtual.Text & " - " & cfg.Nome_Cli)
+            TarefaFuncao = ""
+            tolTarefaAtual.Visible = False
+        Catch ex As Exception
+            MsgBox(Err.Description)
+        End Try
+    End Sub
+
+    Private Sub ExcluirTarefaToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ExcluirTarefaToolStripMenuItem.Click
+        Dim cn As New SqlConnection(StringConexao)
+        Try
+            If TarefaFuncao = "" Then Exit Sub
+            Dim cmd As New SqlCommand("delete from mov_funcao_sf where id_catraca = @id_catraca and funcao = @funcao and cod_cli = @cod_cli", cn)
+            cmd.Parameters.AddWithValue("@id_catraca", My.Settings.ID_Catraca)
+            cmd.Parameters.AddWithValue("@funcao", TarefaFuncao)
+            cmd.Parameters.AddWithValue("@cod_cli", TarefaCodCli)
+            cmd.Connection.Open()
+            cmd.ExecuteNonQuery()
+            ChamaMetodo("Tarefa excluída: " & tolTarefaAtual.Text)
+            TarefaFuncao = ""
+            tolTarefaAtual.Visible = False
+        Catch ex As Exception
+            MsgBox(Err.Description)
+        Finally
+            cn.Close()
+        End Try
+    End Sub
+
     Private Sub lblMensagem_Click(sender As Object, e As EventArgs) Handles lblMensagem.Click
 
     End Sub

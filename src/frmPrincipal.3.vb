@@ -38,6 +38,13 @@ Partial Public Class frmPrincipal
                 Catch ex As Exception
                     ChamaMetodo("Erro primeiro bloco: " & Err.Description)
                 End Try
+                If quantBytesRec = 0 Or Not client.Connected Then
+                    ' A catraca fechou a conexão: mostra tolConectarCatraca e para de esperar.
+                    Conectado = False
+                    client.Close()
+                    ToolStrip1.Invoke(New MethodInvoker(Sub() tolConectarCatraca.Visible = True))
+                    Exit Sub
+                End If
                 Try
                     If (ExecutandoTarefaParalela) Then
 

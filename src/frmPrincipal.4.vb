@@ -202,7 +202,7 @@ Partial Public Class frmPrincipal
 
                 If cfg.Agrupar_Exercicios Then
                     cmdEx.Parameters.Add(New SqlClient.SqlParameter("@listar_grupo", SqlDbType.SmallInt))
-                    cmdEx.Parameters("@dia").Value = Dia_Semana_Hoje
+                    cmdEx.Parameters("@listar_grupo").Value = 1
                 End If
 
                 cmdEx.Connection.Open()
@@ -357,7 +357,11 @@ Partial Public Class frmPrincipal
                 pdPrint = New PrintDocument()
 
                 'Printer name
-                pdPrint.PrinterSettings.PrinterName = impressora
+                Try
+                    pdPrint.PrinterSettings.PrinterName = impressora
+                Catch ex As NullReferenceException
+                    ' Mono throws here for a printer CUPS does not know; the name is kept, so IsValid is False.
+                End Try
 
 
                 'Validate the printer settings before printing

@@ -104,6 +104,48 @@ Partial Public Class frmPrincipal
     End Sub
 
 
+    ''' <summary>
+    ''' Login do funcionário (frmUtilLogin, tipo "A" ou "E" de cad_dono.liberacao_manual); só a
+    ''' senha certa (cfg.SenhaDigitadaCorretamente = "1") habilita a liberação manual.
+    ''' </summary>
+    Private Sub mnuLogin_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuLogin.Click
+        Try
+            cfg.SenhaDigitadaCorretamente = ""
+            Dim frm As New frmUtilLogin
+            frm.TipoUsuario = Me.TipoLiberacao
+            frm.ShowDialog()
+            If cfg.SenhaDigitadaCorretamente = "1" Then
+                tolLiberarCatraca.Enabled = True
+            End If
+        Catch ex As Exception
+            MsgBox(Err.Description)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' frmAlteraTexto grava cad_dono.recado e devolve o texto em cfg.VarPublica3, que passa a ser
+    ''' o recado na tela.
+    ''' </summary>
+    Private Sub AlterarRecadoFixoToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles AlterarRecadoFixoToolStripMenuItem.Click
+        Try
+            cfg.VarPublica3 = ""
+            Dim frm As New frmAlteraTexto
+            frm.txtRecado.Text = Recado
+            frm.ShowDialog()
+            If cfg.VarPublica3 <> "" Then
+                Recado = cfg.VarPublica3
+                ChamaMetodo(Recado)
+            End If
+        Catch ex As Exception
+            MsgBox(Err.Description)
+        End Try
+    End Sub
+
+    Private Sub tolLocalCatraca_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles tolLocalCatraca.Click
+        MsgBox("Local: " & My.Settings.Nome_Local & vbCrLf & "IP catraca: " & cfg.IP_Catraca & ":" & My.Settings.Porta_Catraca.ToString, vbInformation)
+    End Sub
+
+
     Private Sub frmPrincipal_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             Dim Resultado As String

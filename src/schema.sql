@@ -151,7 +151,8 @@ create table mov_acessos_especificos (
 go
 create table mov_funcao_sf (
     id_catraca smallint,
-    funcao varchar(2)
+    funcao varchar(2),
+    cod_cli smallint
 )
 go
 create table mov_erros (

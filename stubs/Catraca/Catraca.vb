@@ -1,8 +1,8 @@
 ' Turnstile stand-in: a plain replacement for the turnstile device, for running and trying the
 ' turnstile program on a machine without one. It is not the device and not part of the program.
 ' It listens on 127.0.0.1:<port>, prints each frame the program sends ("<- data"), answers the
-' release, enrol, read and delete commands, and sends the events typed on standard input, one
-' frame per write ("-> data").
+' release, clock (EH), display message (EC), enrol, read and delete commands, and sends the
+' events typed on standard input, one frame per write ("-> data").
 ' Frame: STX, length low, length high, data, XOR of the length bytes and data, ETX (Latin-1 bytes).
 ' Start: dotnet run --project stubs/Catraca -- <port>
 ' Standard input:
@@ -148,8 +148,8 @@ Module Catraca
         If campos.Length < 2 Then Exit Sub
         Select Case campos(1)
             Case "REON"
-                ' Release: the member goes through a moment later.
-                If dados.StartsWith(campos(0) & "+REON+00+1]") Then
+                ' Release (1 entry, 2 exit, 3 both): the member goes through a moment later.
+                If campos.Length > 3 AndAlso {"1", "2", "3"}.Contains(campos(3).Split("]"c)(0)) Then
                     Dim t As New Thread(Sub()
                                             Thread.Sleep(700)
                                             Enviar("01+REON+000+81]]" & Agora() & "]")
@@ -157,6 +157,9 @@ Module Catraca
                     t.IsBackground = True
                     t.Start()
                 End If
+            Case "EH", "EC"
+                ' Clock and display message set.
+                Enviar("01+" & campos(1) & "+000")
             Case "ECAR"
                 Enviar("05+ECAR+000+1+192")
             Case "ED", "EF"

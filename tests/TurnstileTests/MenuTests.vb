@@ -1,0 +1,221 @@
+Imports System.Configuration
+Imports System.Globalization
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Text
+Imports System.Threading
+Imports System.Windows.Forms
+Imports BELVIFEN
+
+''' <summary>
+''' Menu items and buttons of frmPrincipal, each clicked in the started program. The test's socket
+''' is the turnstile: it reads the frames the program sends and sends the replies.
+''' </summary>
+Public Class MenuTests
+    Implements IClassFixture(Of BancoFixture), IDisposable
+
+    Private ReadOnly escuta As New TcpListener(IPAddress.Loopback, 0)
+    Private Catraca As Socket
+    Private ReadOnly form As New frmPrincipal
+    Private ReadOnly relogio As New System.Windows.Forms.Timer With {.Interval = 200}
+    ' Message boxes seen; Responder answers the other dialogs (and may answer a message box).
+    Private ReadOnly Mensagens As New List(Of String)
+    Private Responder As Func(Of Form, Boolean) = Function(f) False
+    Private ReadOnly tratados As New HashSet(Of Form)
+
+    Public Sub New(banco As BancoFixture)
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("pt-BR")
+        escuta.Start()
+        Dim ajustes As ApplicationSettingsBase = GetType(frmPrincipal).Assembly.GetType("My.MySettings").GetProperty("Default").GetValue(Nothing)
+        ajustes("StringConexao") = StringConexao
+        ajustes("Porta_Catraca") = CType(escuta.LocalEndpoint, IPEndPoint).Port
+        If Retorna_Consulta("select count(*) from cad_dono", "") = "0" Then
+            Executa_Comando("insert into cad_dono (cod_modelo_catraca, recado, liberacao_manual, nomeproprietario, ip_catraca) values (1, 'Bem-vindo', 'A', 'ACADEMIA', '127.0.0.1')", "")
+            Executa_Comando("insert into cad_clientes_config (tipo_treino, tirar_foto) values ('C', 0)", "")
+            Executa_Comando("insert into cad_funcionario (cod_fun, nome, senha, ativo, adm, usuario) values (1, 'GERENTE', '123', 1, 1, 1)", "")
+            Executa_Comando("insert into cad_clientes (cod_cli, nome) values (7, 'ANA MARIA')", "")
+            Executa_Comando("insert into mov_recebimento (cod_cli, de, ate) values (7, '01/09/2026', '01/10/2026')", "")
+        End If
+        AddHandler relogio.Tick, Sub()
+                                     For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                         If TypeOf f Is frmPrincipal OrElse Not f.Visible OrElse Not tratados.Add(f) Then Continue For
+                                         Dim texto = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                                         If texto IsNot Nothing Then Mensagens.Add(texto.GetValue(f))
+                                         If Not Responder(f) Then f.Close()
+                                     Next
+                                 End Sub
+        relogio.Start()
+        form.Show()
+        Espera(Function() form.Text.Contains("IP catraca"))
+        Catraca = escuta.AcceptSocket()
+        Catraca.ReceiveTimeout = 10000
+    End Sub
+
+    ''' <summary>Closing the turnstile's side ends EsperaDigital and shows tolConectarCatraca.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Catraca.Close()
+        Espera(Function() Item(Of ToolStripButton)("tolConectarCatraca").Visible)
+        form.Dispose()
+        relogio.Stop()
+        escuta.Stop()
+    End Sub
+
+    Private Function Item(Of T)(nome As String) As T
+        Return form.GetType().GetProperty(nome, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(form)
+    End Function
+
+    Private Function Mensagem() As String
+        Return form.Controls.Find("lblMensagem", True)(0).Text
+    End Function
+
+    Private Sub Espera(condicao As Func(Of Boolean))
+        Dim limite As Date = Date.Now.AddSeconds(15)
+        Do Until condicao() OrElse Date.Now > limite
+            Application.DoEvents()
+            Thread.Sleep(20)
+        Loop
+    End Sub
+
+    ''' <summary>Data of the next frame the program sends (one write per frame).</summary>
+    Private Function Quadro() As String
+        Dim buf(8191) As Byte
+        Dim n As Integer = Catraca.Receive(buf)
+        Assert.Equal(2, buf(0))
+        Assert.Equal(3, buf(n - 1))
+        Return Encoding.Default.GetString(buf, 3, n - 5)
+    End Function
+
+    Private Sub Envia(dados As String)
+        Dim d As Byte() = Encoding.ASCII.GetBytes(dados)
+        Dim q As New List(Of Byte) From {2, CByte(d.Length), 0}
+        q.AddRange(d)
+        q.Add(d.Aggregate(CByte(d.Length), Function(a, b) a Xor b))
+        q.Add(3)
+        Catraca.Send(q.ToArray())
+    End Sub
+
+    Private Function Campo(f As Form, nome As String) As Control
+        Return f.Controls.Find(nome, True)(0)
+    End Function
+
+    <Fact>
+    Public Sub Login_Errado_Mantem_Liberacao_Manual_Desabilitada_E_Certo_Libera()
+        Dim liberar = Item(Of ToolStripButton)("tolLiberarCatraca")
+        Dim senha As String = "errada"
+        Responder = Function(f)
+                        If Not TypeOf f Is frmUtilLogin Then Return False
+                        CType(Campo(f, "cmbUsuario"), ComboBox).SelectedIndex = 0
+                        Campo(f, "txtSenha").Text = senha
+                        CType(Campo(f, "btnEntrar"), Button).PerformClick()
+                        Return False ' closed by the window's X when still open: "0" stays
+                    End Function
+        Assert.False(liberar.Enabled)
+        Item(Of ToolStripMenuItem)("mnuLogin").PerformClick()
+        Assert.Contains("Senha digitada incorretamente", Mensagens)
+        Assert.Equal("0", cfg.SenhaDigitadaCorretamente)
+        Assert.False(liberar.Enabled)
+
+        senha = "123"
+        Item(Of ToolStripMenuItem)("mnuLogin").PerformClick()
+        Assert.True(liberar.Enabled)
+        cfg.Cod_Cli = 7
+        liberar.PerformClick()
+        Assert.Equal("11+REON+00+1]10]Acesso liberado!]", Quadro())
+        Assert.Equal(0, cfg.Cod_Cli)
+    End Sub
+
+    <Fact>
+    Public Sub Aluno_Em_Atraso_Negado_E_Liberado_Grava_Visita_Manual()
+        Envia("01+REON+000+0]7]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
+        Assert.Equal("11+REON+00+30]10]Mensalidade Vencida]", Quadro())
+        Dim aluno = Item(Of ToolStripButton)("tolLiberarAluno")
+        Espera(Function() aluno.Visible)
+        aluno.PerformClick()
+        Assert.Equal("11+REON+00+1]10]Acesso liberado!]", Quadro())
+        Assert.Equal("1", Retorna_Consulta("select liberacao_manual from mov_frequencia where cod_cli = 7", ""))
+        Assert.False(aluno.Visible)
+        ' The rotation after the release records no second visit.
+        Envia("01+REON+000+81]]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
+        Thread.Sleep(500)
+        Assert.Equal("1", Retorna_Consulta("select count(*) from mov_frequencia where cod_cli = 7", ""))
+    End Sub
+
+    <Fact>
+    Public Sub Recado_Fixo_Alterado_Pelo_Formulario()
+        Responder = Function(f)
+                        If Not TypeOf f Is frmAlteraTexto Then Return False
+                        Assert.Equal("Bem-vindo", Campo(f, "txtRecado").Text)
+                        Campo(f, "txtRecado").Text = "Boa tarde"
+                        CType(Campo(f, "btnGravar"), Button).PerformClick()
+                        Return True
+                    End Function
+        Item(Of ToolStripMenuItem)("AlterarRecadoFixoToolStripMenuItem").PerformClick()
+        Assert.Contains("Gravação de dados OK", Mensagens)
+        Assert.Equal("Boa tarde", Retorna_Consulta("select recado from cad_dono", ""))
+        Assert.Equal("Boa tarde", Mensagem())
+        Executa_Comando("update cad_dono set recado = 'Bem-vindo'", "")
+    End Sub
+
+    <Fact>
+    Public Sub Tarefa_Pendente_Verificada_Executada_E_Excluida()
+        Executa_Comando("insert into mov_funcao_sf (id_catraca, funcao, cod_cli) values (1, 'RD', 7)", "")
+        Dim tarefa = Item(Of ToolStripButton)("tolTarefaAtual")
+        Item(Of ToolStripButton)("tolVerificarTarefas").PerformClick()
+        Assert.True(tarefa.Visible)
+        Assert.Equal("Ler digital: 7", tarefa.Text)
+        tarefa.PerformClick()
+        Assert.True(Item(Of ContextMenuStrip)("ContextMenuStrip1").Visible)
+        Item(Of ToolStripMenuItem)("ExecutarTarefaToolStripMenuItem").PerformClick()
+        Assert.Equal("00+RD+00+D]7", Quadro())
+        Dim digital As New String("A"c, 384)
+        Envia("01+RD+000+D]7}1}0{" & digital & "}")
+        Espera(Function() Retorna_Consulta("select count(*) from mov_funcao_sf", "") = "0")
+        Assert.Equal(digital, Retorna_Consulta("select dd0 from cad_clientes where cod_cli = 7", ""))
+        Assert.False(ExecutandoTarefaParalela)
+
+        Executa_Comando("insert into mov_funcao_sf (id_catraca, funcao, cod_cli) values (1, 'EF', 7)", "")
+        Item(Of ToolStripButton)("tolVerificarTarefas").PerformClick()
+        Assert.Equal("Apagar face: 7", tarefa.Text)
+        Item(Of ToolStripMenuItem)("ExcluirTarefaToolStripMenuItem").PerformClick()
+        Assert.Equal("0", Retorna_Consulta("select count(*) from mov_funcao_sf", ""))
+        Assert.False(tarefa.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub Menus_Da_Catraca_Enviam_Os_Comandos()
+        Item(Of ToolStripMenuItem)("AcertarDataEHoraToolStripMenuItem").PerformClick()
+        Assert.StartsWith("00+EH+00+" & Format(Now, "dd/MM/yy"), Quadro())
+        Item(Of ToolStripMenuItem)("ToolStripMenuItem5").PerformClick()
+        Assert.Equal("00+EC+00+MENSAGEM_PADRAO[ACADEMIA]", Quadro())
+        Item(Of ToolStripMenuItem)("LiberarParaAEsquerdaToolStripMenuItem").PerformClick()
+        Assert.Equal("11+REON+00+2]10]Liberado para sair]", Quadro())
+        Item(Of ToolStripMenuItem)("BloquearAmbosOsLadosToolStripMenuItem").PerformClick()
+        Assert.Equal("11+REON+00+30]10]Bloqueado]", Quadro())
+
+        ' Deleting every face asks first; "Yes" sends it and the reply is shown.
+        Responder = Function(f)
+                        f.DialogResult = DialogResult.Yes
+                        Return True
+                    End Function
+        Item(Of ToolStripMenuItem)("ApagarTodasAsFacesToolStripMenuItem").PerformClick()
+        Assert.Contains("Confirma apagar todas as faces da catraca?", Mensagens)
+        Assert.Equal("00+EF+00+T]", Quadro())
+        Envia("01+ED+000")
+        Espera(Function() Mensagem().StartsWith("Exclusão da FACE"))
+        Assert.Equal("Exclusão da FACE: 0 - TODAS AS FACES realizada com sucesso!!!", Mensagem())
+    End Sub
+
+    <Fact>
+    Public Sub Conexao_Perdida_Mostra_O_Botao_Que_Reconecta()
+        Dim conectar = Item(Of ToolStripButton)("tolConectarCatraca")
+        Catraca.Close()
+        Espera(Function() conectar.Visible)
+        Assert.True(conectar.Visible)
+        conectar.PerformClick()
+        Catraca = escuta.AcceptSocket()
+        Assert.False(conectar.Visible)
+        Item(Of ToolStripButton)("tolLocalCatraca").PerformClick()
+        Assert.Contains(Mensagens, Function(m) m.Contains("IP catraca: 127.0.0.1:"))
+    End Sub
+End Class
