@@ -240,7 +240,7 @@ namespace BELVIFEN {
                 // one register on it and stop, so the caller inserts it and recomputes from a
                 // fresh pass.
                 foreach( ModWire wire in node.right_wires){
-                    if( wire.wire.width == 0 ){ continue; }
+                    if( wire.wire == null || wire.wire.width == 0 ){ continue; }
                     if (wire.wire.clock_delay < max_clock_delay)
                     {
                         ins_regs.Add(new InsRegItem(wire,node,module));
@@ -255,7 +255,7 @@ namespace BELVIFEN {
                     List<Wire> wires = new List<Wire>();
                     foreach (ModWire wire in node.right_wires)
                     {
-                        if (wire.wire.width == 0) { continue; }
+                        if (wire.wire == null || wire.wire.width == 0) { continue; }
                         if (wires.Contains(wire.wire)) { continue; }
                         wires.Add(wire.wire);
                         wire.wire.used = true;
