@@ -88,9 +88,9 @@ Public Class MenuTests
 
     Private Sub Envia(dados As String)
         Dim d As Byte() = Encoding.ASCII.GetBytes(dados)
-        Dim q As New List(Of Byte) From {2, CByte(d.Length), 0}
+        Dim q As New List(Of Byte) From {2, CByte(d.Length And 255), CByte(d.Length >> 8)}
         q.AddRange(d)
-        q.Add(d.Aggregate(CByte(d.Length), Function(a, b) a Xor b))
+        q.Add(d.Aggregate(q(1) Xor q(2), Function(a, b) a Xor b))
         q.Add(3)
         Catraca.Send(q.ToArray())
     End Sub
