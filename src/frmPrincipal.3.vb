@@ -39,10 +39,11 @@ Partial Public Class frmPrincipal
                     ChamaMetodo("Erro primeiro bloco: " & Err.Description)
                 End Try
                 If quantBytesRec = 0 Or Not client.Connected Then
-                    ' A catraca fechou a conexão: mostra tolConectarCatraca e para de esperar.
+                    ' Conexão fechada (pela catraca ou pela janela): mostra tolConectarCatraca e para
+                    ' de esperar.
                     Conectado = False
                     client.Close()
-                    ToolStrip1.Invoke(New MethodInvoker(Sub() tolConectarCatraca.Visible = True))
+                    If Not IsDisposed Then ToolStrip1.Invoke(New MethodInvoker(Sub() tolConectarCatraca.Visible = True))
                     Exit Sub
                 End If
                 Try

@@ -12,6 +12,8 @@ Partial Class frmPrincipal
             End If
         Finally
             MyBase.Dispose(disposing)
+            ' Without the window the turnstile connection closes, so EsperaDigital ends.
+            If disposing AndAlso client IsNot Nothing Then client.Close()
         End Try
     End Sub
 

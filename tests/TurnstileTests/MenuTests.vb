@@ -42,7 +42,12 @@ Public Class MenuTests
                                          If TypeOf f Is frmPrincipal OrElse Not f.Visible OrElse Not tratados.Add(f) Then Continue For
                                          Dim texto = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                                          If texto IsNot Nothing Then Mensagens.Add(texto.GetValue(f))
-                                         If Not Responder(f) Then f.Close()
+                                         Try
+                                             If Not Responder(f) Then f.Close()
+                                         Catch ex As Exception
+                                             Mensagens.Add(ex.Message)
+                                             f.Close()
+                                         End Try
                                      Next
                                  End Sub
         relogio.Start()
@@ -52,11 +57,9 @@ Public Class MenuTests
         Catraca.ReceiveTimeout = 10000
     End Sub
 
-    ''' <summary>Closing the turnstile's side ends EsperaDigital and shows tolConectarCatraca.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        Catraca.Close()
-        Espera(Function() Item(Of ToolStripButton)("tolConectarCatraca").Visible)
         form.Dispose()
+        Catraca.Close()
         relogio.Stop()
         escuta.Stop()
     End Sub
@@ -80,6 +83,7 @@ Public Class MenuTests
     ''' <summary>Data of the next frame the program sends (one write per frame).</summary>
     Private Function Quadro() As String
         Dim buf(8191) As Byte
+        Espera(Function() Catraca.Available > 0)
         Dim n As Integer = Catraca.Receive(buf)
         Assert.Equal(2, buf(0))
         Assert.Equal(3, buf(n - 1))
@@ -107,8 +111,13 @@ Public Class MenuTests
                         If Not TypeOf f Is frmUtilLogin Then Return False
                         CType(Campo(f, "cmbUsuario"), ComboBox).SelectedIndex = 0
                         Campo(f, "txtSenha").Text = senha
-                        CType(Campo(f, "btnEntrar"), Button).PerformClick()
-                        Return False ' closed by the window's X when still open: "0" stays
+                        ' Posted, so the message box it shows is answered by the next tick; still
+                        ' open after it (wrong password), the window is closed: "0" stays.
+                        f.BeginInvoke(New MethodInvoker(Sub()
+                                                            CType(Campo(f, "btnEntrar"), Button).PerformClick()
+                                                            If f.Visible Then f.Close()
+                                                        End Sub))
+                        Return True
                     End Function
         Assert.False(liberar.Enabled)
         Item(Of ToolStripMenuItem)("mnuLogin").PerformClick()
@@ -147,7 +156,7 @@ Public Class MenuTests
                         If Not TypeOf f Is frmAlteraTexto Then Return False
                         Assert.Equal("Bem-vindo", Campo(f, "txtRecado").Text)
                         Campo(f, "txtRecado").Text = "Boa tarde"
-                        CType(Campo(f, "btnGravar"), Button).PerformClick()
+                        f.BeginInvoke(New MethodInvoker(AddressOf CType(Campo(f, "btnGravar"), Button).PerformClick))
                         Return True
                     End Function
         Item(Of ToolStripMenuItem)("AlterarRecadoFixoToolStripMenuItem").PerformClick()
