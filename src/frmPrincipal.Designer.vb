@@ -12,8 +12,12 @@ Partial Class frmPrincipal
             End If
         Finally
             MyBase.Dispose(disposing)
-            ' Without the window the turnstile connection closes, so EsperaDigital ends.
-            If disposing AndAlso client IsNot Nothing Then client.Close()
+            ' Without the window the turnstile connection is shut down: Receive returns 0 and
+            ' EsperaDigital ends.
+            Try
+                If disposing AndAlso client IsNot Nothing Then client.Shutdown(System.Net.Sockets.SocketShutdown.Both)
+            Catch ex As Exception
+            End Try
         End Try
     End Sub
 

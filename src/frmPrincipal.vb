@@ -114,6 +114,7 @@ Partial Public Class frmPrincipal
             Dim frm As New frmUtilLogin
             frm.TipoUsuario = Me.TipoLiberacao
             frm.ShowDialog()
+            frm.Dispose()
             If cfg.SenhaDigitadaCorretamente = "1" Then
                 tolLiberarCatraca.Enabled = True
             End If
@@ -132,6 +133,7 @@ Partial Public Class frmPrincipal
             Dim frm As New frmAlteraTexto
             frm.txtRecado.Text = Recado
             frm.ShowDialog()
+            frm.Dispose()
             If cfg.VarPublica3 <> "" Then
                 Recado = cfg.VarPublica3
                 ChamaMetodo(Recado)

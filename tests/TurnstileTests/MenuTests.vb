@@ -35,7 +35,7 @@ Public Class MenuTests
             Executa_Comando("insert into cad_clientes_config (tipo_treino, tirar_foto) values ('C', 0)", "")
             Executa_Comando("insert into cad_funcionario (cod_fun, nome, senha, ativo, adm, usuario) values (1, 'GERENTE', '123', 1, 1, 1)", "")
             Executa_Comando("insert into cad_clientes (cod_cli, nome) values (7, 'ANA MARIA')", "")
-            Executa_Comando("insert into mov_recebimento (cod_cli, de, ate) values (7, '01/09/2026', '01/10/2026')", "")
+            Executa_Comando("insert into mov_recebimento (cod_cli, de, ate) values (7, '" & Format(Now.AddMonths(-2), "dd/MM/yyyy") & "', '" & Format(Now.AddMonths(-1), "dd/MM/yyyy") & "')", "")
         End If
         AddHandler relogio.Tick, Sub()
                                      For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
