@@ -205,15 +205,15 @@ Partial Public Class frmPrincipal
                                             If vetor(1).LastIndexOf("8888888") = -1 Then
                                                 Dim codigo_cliente_para_foto As String = cfg.Cod_Cli.ToString
                                                 If System.IO.File.Exists(PastaServidor & "\Imagens\Clientes\" & codigo_cliente_para_foto & "\" & codigo_cliente_para_foto & ".jpg") Then
-                                                    Imagem.ImageLocation = PastaServidor & "\imagens\clientes\" & codigo_cliente_para_foto & "\" & codigo_cliente_para_foto & ".jpg"
+                                                    Imagem.Invoke(New Delegando(AddressOf MostraFoto), PastaServidor & "\imagens\clientes\" & codigo_cliente_para_foto & "\" & codigo_cliente_para_foto & ".jpg")
                                                 Else
-                                                    Imagem.ImageLocation = ""
+                                                    Imagem.Invoke(New Delegando(AddressOf MostraFoto), "")
                                                 End If
                                             Else
-                                                Imagem.ImageLocation = ""
+                                                Imagem.Invoke(New Delegando(AddressOf MostraFoto), "")
                                             End If
                                         Else
-                                            Imagem.ImageLocation = ""
+                                            Imagem.Invoke(New Delegando(AddressOf MostraFoto), "")
                                         End If
                                     End If
                                 Catch ex As Exception
