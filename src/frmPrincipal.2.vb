@@ -198,7 +198,7 @@ Partial Public Class frmPrincipal
     Private Shared Sub Send(client As Socket,
         data As String)
         Try
-            Dim byteData As Byte() = System.Text.Encoding.Default.GetBytes(data)
+            Dim byteData As Byte() = System.Text.Encoding.GetEncoding("ISO-8859-1").GetBytes(data)
             ' Returns at once. Completion is signalled later through sendDone in SendCallback.
             client.BeginSend(byteData, 0, byteData.Length, 0, _
                 New AsyncCallback(AddressOf SendCallback), client)

@@ -31,8 +31,10 @@ Partial Public Class frmPrincipal
 
     ''' <summary>
     ''' Mostra o texto em lblMensagem; chamada da thread EsperaDigital passa pelo Delegando.
+    ''' Com a janela já fechada não há onde mostrar.
     ''' </summary>
     Public Sub ChamaMetodo(ByVal texto As String)
+        If IsDisposed OrElse Disposing Then Exit Sub
         If lblMensagem.InvokeRequired Then
             lblMensagem.Invoke(New Delegando(AddressOf ChamaMetodo), texto)
         Else

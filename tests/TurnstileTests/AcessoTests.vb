@@ -1,0 +1,134 @@
+Imports System.Configuration
+Imports System.Globalization
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Text
+Imports System.Threading
+Imports System.Windows.Forms
+Imports BELVIFEN
+
+''' <summary>
+''' A member presents a code at the turnstile (the test's socket): EsperaDigital's rules release or
+''' deny with the program's frames and messages.
+''' </summary>
+Public Class AcessoTests
+    Implements IClassFixture(Of BancoFixture), IDisposable
+
+    Private ReadOnly escuta As New TcpListener(IPAddress.Loopback, 0)
+    Private ReadOnly Catraca As Socket
+    Private ReadOnly form As New frmPrincipal
+    Private ReadOnly relogio As New System.Windows.Forms.Timer With {.Interval = 200}
+    Private ReadOnly Mensagens As New List(Of String)
+
+    Public Sub New(banco As BancoFixture)
+        ' The program runs under pt-BR (README), its EsperaDigital thread too.
+        CultureInfo.DefaultThreadCurrentCulture = New CultureInfo("pt-BR")
+        Thread.CurrentThread.CurrentCulture = CultureInfo.DefaultThreadCurrentCulture
+        escuta.Start()
+        Dim ajustes As ApplicationSettingsBase = GetType(frmPrincipal).Assembly.GetType("My.MySettings").GetProperty("Default").GetValue(Nothing)
+        ajustes("StringConexao") = StringConexao
+        ajustes("Porta_Catraca") = CType(escuta.LocalEndpoint, IPEndPoint).Port
+        If Retorna_Consulta("select count(*) from cad_dono", "") = "0" Then
+            Dim hoje As String = Format(Now, "dd/MM/yyyy")
+            Executa_Comando("insert into cad_dono (cod_modelo_catraca, recado, nomeproprietario, ip_catraca) values (1, 'Bem-vindo', 'ACADEMIA', '127.0.0.1')", "")
+            Executa_Comando("insert into cad_clientes_config (tipo_treino, tirar_foto, qtd_acessos_permitidos, intervalo_acessos) values ('C', 0, 2, 30)", "")
+            Executa_Comando("insert into cad_clientes (cod_cli, nome, restricao_por_horario) values (1, 'CARLOS SOUZA', 0), (2, 'BIA', 0), (3, 'LIA', 0), (4, 'IVO', 0), (5, 'HUGO', 1), (6, 'DORA', 1)", "")
+            For c As Integer = 1 To 6
+                Executa_Comando("insert into mov_recebimento (cod_cli, de, ate) values (" & c & ", '" & Format(Now.AddDays(-1), "dd/MM/yyyy") & "', '" & Format(Now.AddDays(30), "dd/MM/yyyy") & "')", "")
+            Next
+            Executa_Comando("insert into cad_clientes_bloqueados (cod_cli, mensagem) values (2, 'Procure a recepção')", "")
+            Executa_Comando("insert into mov_frequencia (id, cod_cli, data, hora, liberacao_manual) values (901, 3, '" & hoje & "', '06:00', 0), (902, 3, '" & hoje & "', '07:00', 0), (903, 4, '" & hoje & "', '" & Format(Now.AddMinutes(-5), "HH:mm") & "', 0)", "")
+            Dim dia As Integer = Now.DayOfWeek + 1
+            Executa_Comando("insert into cad_clientes_controle_acesso (cod_cli, dia, hora_i, hora_f) values (5, " & dia & ", '00:00', '00:01'), (6, " & dia & ", '00:00', '23:59')", "")
+        End If
+        ' Message boxes (errors) are recorded and closed.
+        AddHandler relogio.Tick, Sub()
+                                     For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                         If TypeOf f Is frmPrincipal Then Continue For
+                                         Dim texto = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                                         Mensagens.Add(If(texto Is Nothing, f.Text, texto.GetValue(f)))
+                                         f.Close()
+                                     Next
+                                 End Sub
+        relogio.Start()
+        form.Show()
+        Espera(Function() form.Text.Contains("IP catraca"))
+        Catraca = escuta.AcceptSocket()
+        Catraca.ReceiveTimeout = 10000
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        CultureInfo.DefaultThreadCurrentCulture = Nothing
+        form.Dispose()
+        Catraca.Close()
+        relogio.Stop()
+        escuta.Stop()
+    End Sub
+
+    Private Function Mensagem() As String
+        Return form.Controls.Find("lblMensagem", True)(0).Text
+    End Function
+
+    Private Sub Espera(condicao As Func(Of Boolean))
+        Dim limite As Date = Date.Now.AddSeconds(15)
+        Do Until condicao() OrElse Date.Now > limite
+            Application.DoEvents()
+            Thread.Sleep(20)
+        Loop
+    End Sub
+
+    ''' <summary>Data of the next frame the program sends (one write per frame).</summary>
+    Private Function Quadro() As String
+        Dim buf(8191) As Byte
+        Espera(Function() Catraca.Available > 0)
+        Dim n As Integer = Catraca.Receive(buf)
+        Assert.Equal(2, buf(0))
+        Assert.Equal(3, buf(n - 1))
+        Assert.Equal(n - 5, buf(1) + buf(2) * 256)
+        Return Encoding.GetEncoding("ISO-8859-1").GetString(buf, 3, n - 5)
+    End Function
+
+    Private Sub Envia(dados As String)
+        Dim d As Byte() = Encoding.ASCII.GetBytes(dados)
+        Dim q As New List(Of Byte) From {2, CByte(d.Length And 255), CByte(d.Length >> 8)}
+        q.AddRange(d)
+        q.Add(d.Aggregate(q(1) Xor q(2), Function(a, b) a Xor b))
+        q.Add(3)
+        Catraca.Send(q.ToArray())
+    End Sub
+
+    Private Sub Apresenta(codigo As String)
+        Envia("01+REON+000+0]" & codigo & "]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
+    End Sub
+
+    <Fact>
+    Public Sub Aluno_Pago_Liberado_Mostra_O_Nome_E_O_Giro_Grava_A_Visita()
+        Apresenta("1")
+        Assert.Equal("11+REON+00+1]10]PAGO ATE " & Format(Now.AddDays(30), "dd/MM") & "]", Quadro())
+        Espera(Function() Mensagem().Contains("Pago até"))
+        Assert.Equal("CARLOS SOUZA" & vbNewLine & "Pago até:" & Format(Now.AddDays(30), "dd/MM/yyyy"), Mensagem())
+        Envia("01+REON+000+81]]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
+        Espera(Function() Retorna_Consulta("select count(*) from mov_frequencia where cod_cli = 1", "") = "1")
+        Assert.Equal("0", Retorna_Consulta("select liberacao_manual from mov_frequencia where cod_cli = 1", ""))
+    End Sub
+
+    <Fact>
+    Public Sub Regras_Negam_Ou_Liberam_Com_Quadro_E_Mensagem()
+        Dim pago As String = Format(Now.AddDays(30), "dd/MM")
+        ' Code, frame after "11+REON+00+", message: EsperaDigital's denials in order, then a member in his time window.
+        For Each caso As String() In {
+                ({"99", "30]10] Nenhum Recebimento]", "Nenhum recebimento encontrado"}),
+                ({"2", "30]10] Cliente bloqueado!]", "Procure a recepção"}),
+                ({"3", "30]10] Acesso negado!]", "Limite de acessos alcançado."}),
+                ({"4", "30]10] Entrou recentemente]", "Intervalo de acesso inferior ao permitido."}),
+                ({"5", "30]10] HORÁRIO INVÁLIDO!]", "Horário permitido para o aluno entrar não é este!"}),
+                ({"6", "1]10]PAGO ATE " & pago & "]", "Pago até:"})}
+            Apresenta(caso(0))
+            Assert.Equal("11+REON+00+" & caso(1), Quadro())
+            Espera(Function() Mensagem().Contains(caso(2)))
+            Assert.Contains(caso(2), Mensagem())
+        Next
+        Assert.Empty(Mensagens)
+    End Sub
+End Class
