@@ -15,20 +15,17 @@ Imports BELVIFEN
 Public Class AcessoTests
     Implements IClassFixture(Of BancoFixture), IDisposable
 
-    Private ReadOnly escuta As New TcpListener(IPAddress.Loopback, 0)
+    Private ReadOnly escuta As TcpListener
     Private ReadOnly Catraca As Socket
     Private ReadOnly form As New frmPrincipal
-    Private ReadOnly relogio As New System.Windows.Forms.Timer With {.Interval = 200}
+    Private ReadOnly relogio As System.Windows.Forms.Timer
     Private ReadOnly Mensagens As New List(Of String)
 
     Public Sub New(banco As BancoFixture)
         ' The program runs under pt-BR (README), its EsperaDigital thread too.
         CultureInfo.DefaultThreadCurrentCulture = New CultureInfo("pt-BR")
         Thread.CurrentThread.CurrentCulture = CultureInfo.DefaultThreadCurrentCulture
-        escuta.Start()
-        Dim ajustes As ApplicationSettingsBase = GetType(frmPrincipal).Assembly.GetType("My.MySettings").GetProperty("Default").GetValue(Nothing)
-        ajustes("StringConexao") = StringConexao
-        ajustes("Porta_Catraca") = CType(escuta.LocalEndpoint, IPEndPoint).Port
+        escuta = CatracaDeTeste.Escuta()
         If Retorna_Consulta("select count(*) from cad_dono", "") = "0" Then
             Dim hoje As String = Format(Now, "dd/MM/yyyy")
             Executa_Comando("insert into cad_dono (cod_modelo_catraca, recado, nomeproprietario, ip_catraca) values (1, 'Bem-vindo', 'ACADEMIA', '127.0.0.1')", "")
@@ -43,15 +40,7 @@ Public Class AcessoTests
             Executa_Comando("insert into cad_clientes_controle_acesso (cod_cli, dia, hora_i, hora_f) values (5, " & dia & ", '00:00', '00:01'), (6, " & dia & ", '00:00', '23:59')", "")
         End If
         ' Message boxes (errors) are recorded and closed.
-        AddHandler relogio.Tick, Sub()
-                                     For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                         If TypeOf f Is frmPrincipal Then Continue For
-                                         Dim texto = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                                         Mensagens.Add(If(texto Is Nothing, f.Text, texto.GetValue(f)))
-                                         f.Close()
-                                     Next
-                                 End Sub
-        relogio.Start()
+        relogio = Dialogos(Mensagens)
         form.Show()
         Espera(Function() form.Text.Contains("IP catraca"))
         Catraca = escuta.AcceptSocket()
@@ -70,45 +59,17 @@ Public Class AcessoTests
         Return form.Controls.Find("lblMensagem", True)(0).Text
     End Function
 
-    Private Sub Espera(condicao As Func(Of Boolean))
-        Dim limite As Date = Date.Now.AddSeconds(15)
-        Do Until condicao() OrElse Date.Now > limite
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop
-    End Sub
-
-    ''' <summary>Data of the next frame the program sends (one write per frame).</summary>
-    Private Function Quadro() As String
-        Dim buf(8191) As Byte
-        Espera(Function() Catraca.Available > 0)
-        Dim n As Integer = Catraca.Receive(buf)
-        Assert.Equal(2, buf(0))
-        Assert.Equal(3, buf(n - 1))
-        Assert.Equal(n - 5, buf(1) + buf(2) * 256)
-        Return Encoding.GetEncoding("ISO-8859-1").GetString(buf, 3, n - 5)
-    End Function
-
-    Private Sub Envia(dados As String)
-        Dim d As Byte() = Encoding.ASCII.GetBytes(dados)
-        Dim q As New List(Of Byte) From {2, CByte(d.Length And 255), CByte(d.Length >> 8)}
-        q.AddRange(d)
-        q.Add(d.Aggregate(q(1) Xor q(2), Function(a, b) a Xor b))
-        q.Add(3)
-        Catraca.Send(q.ToArray())
-    End Sub
-
     Private Sub Apresenta(codigo As String)
-        Envia("01+REON+000+0]" & codigo & "]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
+        Envia(Catraca, "01+REON+000+0]" & codigo & "]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
     End Sub
 
     <Fact>
     Public Sub Aluno_Pago_Liberado_Mostra_O_Nome_E_O_Giro_Grava_A_Visita()
         Apresenta("1")
-        Assert.Equal("11+REON+00+1]10]PAGO ATE " & Format(Now.AddDays(30), "dd/MM") & "]", Quadro())
+        Assert.Equal("11+REON+00+1]10]PAGO ATE " & Format(Now.AddDays(30), "dd/MM") & "]", Quadro(Catraca))
         Espera(Function() Mensagem().Contains("Pago até"))
         Assert.Equal("CARLOS SOUZA" & vbNewLine & "Pago até:" & Format(Now.AddDays(30), "dd/MM/yyyy"), Mensagem())
-        Envia("01+REON+000+81]]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
+        Envia(Catraca, "01+REON+000+81]]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
         Espera(Function() Retorna_Consulta("select count(*) from mov_frequencia where cod_cli = 1", "") = "1")
         Assert.Equal("0", Retorna_Consulta("select liberacao_manual from mov_frequencia where cod_cli = 1", ""))
     End Sub
@@ -125,7 +86,7 @@ Public Class AcessoTests
                 ({"5", "30]10] HORÁRIO INVÁLIDO!]", "Horário permitido para o aluno entrar não é este!"}),
                 ({"6", "1]10]PAGO ATE " & pago & "]", "Pago até:"})}
             Apresenta(caso(0))
-            Assert.Equal("11+REON+00+" & caso(1), Quadro())
+            Assert.Equal("11+REON+00+" & caso(1), Quadro(Catraca))
             Espera(Function() Mensagem().Contains(caso(2)))
             Assert.Contains(caso(2), Mensagem())
         Next

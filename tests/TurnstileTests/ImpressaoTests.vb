@@ -20,26 +20,10 @@ Public Class ImpressaoTests
     Public Sub New(banco As BancoFixture)
     End Sub
 
-    Private Shared Sub Enviar(dados As String)
-        Dim d As Byte() = Encoding.Default.GetBytes(dados)
-        Dim quadro As New List(Of Byte) From {2, CByte(d.Length), 0}
-        quadro.AddRange(d)
-        Dim cs As Byte = 0
-        For Each b As Byte In quadro.Skip(1)
-            cs = cs Xor b
-        Next
-        quadro.AddRange({cs, CByte(3)})
-        Catraca.Send(quadro.ToArray())
-    End Sub
-
     <Fact>
     Public Sub Giro_Da_Catraca_Imprime_O_Treino_Do_Dia_Na_Impressora_PDF()
         Thread.CurrentThread.CurrentCulture = New CultureInfo("pt-BR")
-        Dim escuta As New TcpListener(IPAddress.Loopback, 0)
-        escuta.Start()
-        Dim ajustes As ApplicationSettingsBase = GetType(frmPrincipal).Assembly.GetType("My.MySettings").GetProperty("Default").GetValue(Nothing)
-        ajustes("StringConexao") = StringConexao
-        ajustes("Porta_Catraca") = CType(escuta.LocalEndpoint, IPEndPoint).Port
+        Dim escuta As TcpListener = CatracaDeTeste.Escuta()
         Executa_Comando("insert into cad_dono (cod_modelo_catraca, recado, nomeproprietario, ip_catraca, nome_impressora, qtd_carecteres_por_linhas, utilizar_impressora_termica, imprimir_treino, imprimir_a_vontade, impressao_treino_mensalidade_atrasada) values (1, 'Bem-vindo', 'ACADEMIA', '127.0.0.1', 'PDF', 32, 1, 1, 1, 'N')", "")
         Executa_Comando("insert into cad_clientes_config (tipo_treino, tirar_foto) values ('C', 0)", "")
         Executa_Comando("insert into cad_clientes (cod_cli, nome, qtd_dias_treino, obs_treino) values (5, 'JOAO PEDRO SILVA', 20, 'BEBER AGUA')", "")
@@ -49,16 +33,7 @@ Public Class ImpressaoTests
         Executa_Comando("insert into cad_clientes_treinos (id, cod_cli, dia, cod_exercicio, qtd, series, peso) values (1, 5, 2, 1, 12, 3, 20), (2, 5, 2, 2, 15, 0, 0), (3, 5, 3, 1, 8, 4, 30)", "")
 
         Dim perguntas As New List(Of String)
-        Dim relogio As New System.Windows.Forms.Timer With {.Interval = 200}
-        AddHandler relogio.Tick, Sub()
-                                     For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                         If TypeOf f Is frmPrincipal Then Continue For
-                                         Dim texto = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                                         perguntas.Add(If(texto Is Nothing, f.Text, texto.GetValue(f)))
-                                         f.Close()
-                                     Next
-                                 End Sub
-        relogio.Start()
+        Dim relogio As System.Windows.Forms.Timer = Dialogos(perguntas)
 
         Dim pasta As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
         Dim inicio As Date = Date.Now.AddSeconds(-1)
@@ -67,17 +42,13 @@ Public Class ImpressaoTests
             form.Show()
             Catraca = escuta.AcceptSocket()
             ' Access request, then rotation done: the visit is recorded and the first circuit day printed.
-            Enviar("01+REON+000+0]5]" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "]")
-            Dim limite As Date = Date.Now.AddSeconds(60)
-            Do Until Catraca.Available > 0 OrElse Date.Now > limite
-                Application.DoEvents()
-                Thread.Sleep(20)
-            Loop
+            Envia(Catraca, "01+REON+000+0]5]" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "]")
+            Espera(Function() Catraca.Available > 0, 60)
             Catraca.Receive(New Byte(1023) {})
-            Enviar("01+REON+000+81]]" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "]")
+            Envia(Catraca, "01+REON+000+81]]" & Format(Date.Now, "dd/MM/yyyy HH:mm:ss") & "]")
 
             Dim texto As String = ""
-            limite = Date.Now.AddSeconds(60)
+            Dim limite As Date = Date.Now.AddSeconds(60)
             Do Until texto.Contains("ESTEIRA") OrElse Date.Now > limite
                 Application.DoEvents()
                 Thread.Sleep(200)

@@ -22,37 +22,19 @@ Public Class InicioTests
     <Fact>
     Public Sub Inicio_Le_O_Dono_Conecta_E_Escape_Grava_Tamanho_E_Pergunta()
         Thread.CurrentThread.CurrentCulture = New CultureInfo("pt-BR")
-        Dim escuta As New TcpListener(IPAddress.Loopback, 0)
-        escuta.Start()
-
         ' The program's own settings, pointed at the stand-ins.
-        Dim ajustes As ApplicationSettingsBase = GetType(frmPrincipal).Assembly.GetType("My.MySettings").GetProperty("Default").GetValue(Nothing)
-        ajustes("StringConexao") = StringConexao
-        ajustes("Porta_Catraca") = CType(escuta.LocalEndpoint, IPEndPoint).Port
+        Dim escuta As TcpListener = CatracaDeTeste.Escuta()
         Executa_Comando("insert into cad_dono (cod_modelo_catraca, recado, liberacao_manual, nomeproprietario, ip_catraca) values (1, 'Bem-vindo', 'T', 'ACADEMIA', '127.0.0.1')", "")
         Executa_Comando("insert into cad_clientes_config (tipo_treino, tirar_foto) values ('C', 1)", "")
 
         ' Every message box is recorded and closed without "Yes".
         Dim perguntas As New List(Of String)
-        Dim relogio As New System.Windows.Forms.Timer With {.Interval = 200}
-        AddHandler relogio.Tick, Sub()
-                                     For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                         If TypeOf f Is frmPrincipal Then Continue For
-                                         Dim texto = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                                         perguntas.Add(If(texto Is Nothing, f.Text, texto.GetValue(f)))
-                                         f.Close()
-                                     Next
-                                 End Sub
-        relogio.Start()
+        Dim relogio As System.Windows.Forms.Timer = Dialogos(perguntas)
 
         Dim form As New frmPrincipal
         Try
             form.Show()
-            Dim limite As Date = Date.Now.AddSeconds(30)
-            Do Until form.Text.Contains("IP catraca") OrElse Date.Now > limite
-                Application.DoEvents()
-                Thread.Sleep(20)
-            Loop
+            Espera(Function() form.Text.Contains("IP catraca"), 30)
             Catraca = escuta.AcceptSocket()
 
             Assert.Equal("ACADEMIA", cfg.NomeProprietario)

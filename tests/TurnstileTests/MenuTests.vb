@@ -15,21 +15,16 @@ Imports BELVIFEN
 Public Class MenuTests
     Implements IClassFixture(Of BancoFixture), IDisposable
 
-    Private ReadOnly escuta As New TcpListener(IPAddress.Loopback, 0)
+    Private ReadOnly escuta As TcpListener = CatracaDeTeste.Escuta()
     Private Catraca As Socket
     Private ReadOnly form As New frmPrincipal
-    Private ReadOnly relogio As New System.Windows.Forms.Timer With {.Interval = 200}
     ' Message boxes seen; Responder answers the other dialogs (and may answer a message box).
     Private ReadOnly Mensagens As New List(Of String)
     Private Responder As Func(Of Form, Boolean) = Function(f) False
-    Private ReadOnly tratados As New HashSet(Of Form)
+    Private ReadOnly relogio As System.Windows.Forms.Timer
 
     Public Sub New(banco As BancoFixture)
         Thread.CurrentThread.CurrentCulture = New CultureInfo("pt-BR")
-        escuta.Start()
-        Dim ajustes As ApplicationSettingsBase = GetType(frmPrincipal).Assembly.GetType("My.MySettings").GetProperty("Default").GetValue(Nothing)
-        ajustes("StringConexao") = StringConexao
-        ajustes("Porta_Catraca") = CType(escuta.LocalEndpoint, IPEndPoint).Port
         If Retorna_Consulta("select count(*) from cad_dono", "") = "0" Then
             Executa_Comando("insert into cad_dono (cod_modelo_catraca, recado, liberacao_manual, nomeproprietario, ip_catraca) values (1, 'Bem-vindo', 'A', 'ACADEMIA', '127.0.0.1')", "")
             Executa_Comando("insert into cad_clientes_config (tipo_treino, tirar_foto) values ('C', 0)", "")
@@ -37,20 +32,7 @@ Public Class MenuTests
             Executa_Comando("insert into cad_clientes (cod_cli, nome) values (7, 'ANA MARIA')", "")
             Executa_Comando("insert into mov_recebimento (cod_cli, de, ate) values (7, '" & Format(Now.AddMonths(-2), "dd/MM/yyyy") & "', '" & Format(Now.AddMonths(-1), "dd/MM/yyyy") & "')", "")
         End If
-        AddHandler relogio.Tick, Sub()
-                                     For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                         If TypeOf f Is frmPrincipal OrElse Not f.Visible OrElse Not tratados.Add(f) Then Continue For
-                                         Dim texto = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                                         If texto IsNot Nothing Then Mensagens.Add(texto.GetValue(f))
-                                         Try
-                                             If Not Responder(f) Then f.Close()
-                                         Catch ex As Exception
-                                             Mensagens.Add(ex.Message)
-                                             f.Close()
-                                         End Try
-                                     Next
-                                 End Sub
-        relogio.Start()
+        relogio = Dialogos(Mensagens, Function(f) Responder(f))
         form.Show()
         Espera(Function() form.Text.Contains("IP catraca"))
         Catraca = escuta.AcceptSocket()
@@ -71,33 +53,6 @@ Public Class MenuTests
     Private Function Mensagem() As String
         Return form.Controls.Find("lblMensagem", True)(0).Text
     End Function
-
-    Private Sub Espera(condicao As Func(Of Boolean))
-        Dim limite As Date = Date.Now.AddSeconds(15)
-        Do Until condicao() OrElse Date.Now > limite
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop
-    End Sub
-
-    ''' <summary>Data of the next frame the program sends (one write per frame).</summary>
-    Private Function Quadro() As String
-        Dim buf(8191) As Byte
-        Espera(Function() Catraca.Available > 0)
-        Dim n As Integer = Catraca.Receive(buf)
-        Assert.Equal(2, buf(0))
-        Assert.Equal(3, buf(n - 1))
-        Return Encoding.Default.GetString(buf, 3, n - 5)
-    End Function
-
-    Private Sub Envia(dados As String)
-        Dim d As Byte() = Encoding.ASCII.GetBytes(dados)
-        Dim q As New List(Of Byte) From {2, CByte(d.Length And 255), CByte(d.Length >> 8)}
-        q.AddRange(d)
-        q.Add(d.Aggregate(q(1) Xor q(2), Function(a, b) a Xor b))
-        q.Add(3)
-        Catraca.Send(q.ToArray())
-    End Sub
 
     Private Function Campo(f As Form, nome As String) As Control
         Return f.Controls.Find(nome, True)(0)
@@ -130,22 +85,22 @@ Public Class MenuTests
         Assert.True(liberar.Enabled)
         cfg.Cod_Cli = 7
         liberar.PerformClick()
-        Assert.Equal("11+REON+00+1]10]Acesso liberado!]", Quadro())
+        Assert.Equal("11+REON+00+1]10]Acesso liberado!]", Quadro(Catraca))
         Assert.Equal(0, cfg.Cod_Cli)
     End Sub
 
     <Fact>
     Public Sub Aluno_Em_Atraso_Negado_E_Liberado_Grava_Visita_Manual()
-        Envia("01+REON+000+0]7]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
-        Assert.Equal("11+REON+00+30]10]Mensalidade Vencida]", Quadro())
+        Envia(Catraca, "01+REON+000+0]7]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
+        Assert.Equal("11+REON+00+30]10]Mensalidade Vencida]", Quadro(Catraca))
         Dim aluno = Item(Of ToolStripButton)("tolLiberarAluno")
         Espera(Function() aluno.Visible)
         aluno.PerformClick()
-        Assert.Equal("11+REON+00+1]10]Acesso liberado!]", Quadro())
+        Assert.Equal("11+REON+00+1]10]Acesso liberado!]", Quadro(Catraca))
         Assert.Equal("1", Retorna_Consulta("select liberacao_manual from mov_frequencia where cod_cli = 7", ""))
         Assert.False(aluno.Visible)
         ' The rotation after the release records no second visit.
-        Envia("01+REON+000+81]]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
+        Envia(Catraca, "01+REON+000+81]]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
         Thread.Sleep(500)
         Assert.Equal("1", Retorna_Consulta("select count(*) from mov_frequencia where cod_cli = 7", ""))
     End Sub
@@ -176,9 +131,9 @@ Public Class MenuTests
         tarefa.PerformClick()
         Assert.True(Item(Of ContextMenuStrip)("ContextMenuStrip1").Visible)
         Item(Of ToolStripMenuItem)("ExecutarTarefaToolStripMenuItem").PerformClick()
-        Assert.Equal("00+RD+00+D]7", Quadro())
+        Assert.Equal("00+RD+00+D]7", Quadro(Catraca))
         Dim digital As New String("A"c, 384)
-        Envia("01+RD+000+D]7}1}0{" & digital & "}")
+        Envia(Catraca, "01+RD+000+D]7}1}0{" & digital & "}")
         Espera(Function() Retorna_Consulta("select count(*) from mov_funcao_sf", "") = "0")
         Assert.Equal(digital, Retorna_Consulta("select dd0 from cad_clientes where cod_cli = 7", ""))
         Assert.False(ExecutandoTarefaParalela)
@@ -194,13 +149,13 @@ Public Class MenuTests
     <Fact>
     Public Sub Menus_Da_Catraca_Enviam_Os_Comandos()
         Item(Of ToolStripMenuItem)("AcertarDataEHoraToolStripMenuItem").PerformClick()
-        Assert.StartsWith("00+EH+00+" & Format(Now, "dd/MM/yy"), Quadro())
+        Assert.StartsWith("00+EH+00+" & Format(Now, "dd/MM/yy"), Quadro(Catraca))
         Item(Of ToolStripMenuItem)("ToolStripMenuItem5").PerformClick()
-        Assert.Equal("00+EC+00+MENSAGEM_PADRAO[ACADEMIA]", Quadro())
+        Assert.Equal("00+EC+00+MENSAGEM_PADRAO[ACADEMIA]", Quadro(Catraca))
         Item(Of ToolStripMenuItem)("LiberarParaAEsquerdaToolStripMenuItem").PerformClick()
-        Assert.Equal("11+REON+00+2]10]Liberado para sair]", Quadro())
+        Assert.Equal("11+REON+00+2]10]Liberado para sair]", Quadro(Catraca))
         Item(Of ToolStripMenuItem)("BloquearAmbosOsLadosToolStripMenuItem").PerformClick()
-        Assert.Equal("11+REON+00+30]10]Bloqueado]", Quadro())
+        Assert.Equal("11+REON+00+30]10]Bloqueado]", Quadro(Catraca))
 
         ' Deleting every face asks first; "Yes" sends it and the reply is shown.
         Responder = Function(f)
@@ -209,8 +164,8 @@ Public Class MenuTests
                     End Function
         Item(Of ToolStripMenuItem)("ApagarTodasAsFacesToolStripMenuItem").PerformClick()
         Assert.Contains("Confirma apagar todas as faces da catraca?", Mensagens)
-        Assert.Equal("00+EF+00+T]", Quadro())
-        Envia("01+ED+000")
+        Assert.Equal("00+EF+00+T]", Quadro(Catraca))
+        Envia(Catraca, "01+ED+000")
         Espera(Function() Mensagem().StartsWith("Exclusão da FACE"))
         Assert.Equal("Exclusão da FACE: 0 - TODAS AS FACES realizada com sucesso!!!", Mensagem())
     End Sub
