@@ -25,7 +25,11 @@ namespace BELVIFEN {
 		}
 
 		private void link_LinkClicked(object sender, LinkLabelLinkClickedEventArgs e) {
-			Process.Start(url);
+			try {
+				Process.Start(url);
+			} catch (Exception ex) {
+				MessageBox.Show("could not open " + url + ": " + ex.Message, Text);
+			}
 		}
 	}
 }

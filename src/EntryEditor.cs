@@ -10,7 +10,7 @@ namespace BELVIFEN {
 	/// input without #inport. The user picks the entry procedure and may give each input the
 	/// properties that follow the name in "# inport name ..." (an empty box keeps what #inport
 	/// gave, or a plain input). OK sets the entry and the input links and calls set_inports;
-	/// Cancel leaves no entry, so the compile stops.
+	/// Cancel, or closing the window, leaves no entry, so the compile stops.
 	/// </summary>
 	public class EntryEditor : Form {
 		private CompileCommons compile_commons;
@@ -138,9 +138,13 @@ namespace BELVIFEN {
 		}
 
 		private void cancel_button_Click(object sender, EventArgs e) {
-			compile_commons.proc_entry = null;
 			DialogResult = DialogResult.Cancel;
 			Close();
+		}
+
+		protected override void OnFormClosed(FormClosedEventArgs e) {
+			if (DialogResult != DialogResult.OK) compile_commons.proc_entry = null;
+			base.OnFormClosed(e);
 		}
 	}
 }

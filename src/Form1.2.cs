@@ -645,9 +645,9 @@ namespace BELVIFEN
 		    // into "1.5e-3" after splitting.
 		    fr  = new Regex("^[0-9]+(f[0-9]*)?([eEdDbB][pm]?[0-9]+)?[eE]?$");
 		    lines = new List<Line>();
-		    // Both "\r\n" and a literal '$' end a source line, because both become '$' before the
+		    // "\r\n", "\n" and a literal '$' end a source line, because all become '$' before the
 		    // split.
-		    str2 = mhdl_text.Replace("\r\n", "$");
+		    str2 = mhdl_text.Replace("\r\n", "$").Replace('\n', '$');
 		    Uty.src_lines = str2.Split('$');
 
 			param_mode = false;

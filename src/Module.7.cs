@@ -562,9 +562,10 @@ namespace BELVIFEN
 
             out2_l.exp = new Wire (out2_l.name + "_exp", m1);
             m1.mul_sq(out2_l.man, in1l.man, ln);
-            // This overload passes in1l.exp to doubler even when it is null, unlike the out_width
-            // overload.
-            m1.doubler(out2_l.exp, in1l.exp);
+            if (in1l.exp != null)
+                m1.doubler(out2_l.exp, in1l.exp);
+            else
+                out2_l.exp = null;
 
             if (flatten_d1)
             {

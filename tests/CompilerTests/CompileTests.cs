@@ -81,5 +81,27 @@ namespace CompilerTests
             Assert.Contains("line(3): number of inlinks(2) not match inports(1) of function(sq)", ErrorList(form));
             Assert.Equal("", form.vlog_text);
         }
+
+        [Fact]
+        public void SquareOfIntegerInput_GivesProduct()
+        {
+            Form1 form = Compile("#nonstop\r\n#inport a man(0,255,0)\r\np = a ^ 2\r\n");
+
+            Assert.Empty(ErrorList(form));
+            Assert.Contains("input [7:0] a,", form.vlog_text);
+            Assert.Contains("output [15:0] p);", form.vlog_text);
+            Assert.Contains("assign out = in1 * in1;", form.vlog_text);
+        }
+
+        // Mono's text box ends a typed line with "\n" alone
+        [Fact]
+        public void TypedSourceWithBareNewlines_CompilesAsOpened()
+        {
+            string opened = Compile(Example("adder.mhdl")).vlog_text;
+            Form1 form = Compile(Example("adder.mhdl").Replace("\r\n", "\n"));
+
+            Assert.Empty(ErrorList(form));
+            Assert.Equal(opened, form.vlog_text);
+        }
     }
 }

@@ -246,5 +246,19 @@ namespace CompilerTests
             Assert.Contains("input [7:0] a,", form.vlog_text);
             form.Close();
         }
+
+        // Closing the entry editor by its title bar stops the compile, as Cancel does.
+        [Fact]
+        public void EntryEditor_ClosedWindowStopsCompile()
+        {
+            Form1 form = Start();
+            form.mhdl_text = "#nonstop\r\n#inport a man(0,255,0)\r\ns = a + b\r\n";
+
+            List<string> seen = Answer(() => form.compile1(), w => w.Close());
+
+            Assert.Equal(new[] { "Entry" }, seen);
+            Assert.Equal("", form.vlog_text);
+            form.Close();
+        }
     }
 }
