@@ -109,7 +109,7 @@ Public Module Modulo
     End Function
 
     ''' <summary>
-    ''' Próximo dia de treino do circuito do cliente depois de Dia ("" quando não há).
+    ''' Próximo dia de treino do circuito do cliente depois de Dia ("0" quando não há).
     ''' Dia = 0 dá o primeiro.
     ''' </summary>
     Public Function Pega_Proximo_Treino(ByVal Cod_Cli As Integer, ByVal Dia As Integer) As String
@@ -120,7 +120,7 @@ Public Module Modulo
             cmd.Parameters.AddWithValue("@dia", Dia)
             cmd.Connection.Open()
             Dim Resultado As Object = cmd.ExecuteScalar()
-            If Resultado Is Nothing OrElse IsDBNull(Resultado) Then Return ""
+            If Resultado Is Nothing OrElse IsDBNull(Resultado) Then Return "0"
             Return Resultado.ToString
         Finally
             cn.Close()

@@ -170,7 +170,7 @@ Partial Public Class frmPrincipal
                 tolRelogio.Text = Val(tolRelogio.Text) - 1
             Else
                 tolRelogio.Text = Intervalo_Relogio
-                Imagem.ImageLocation = ""
+                MostraFoto("")
                 ChamaMetodo(Recado)
             End If
         Catch ex As Exception

@@ -66,8 +66,21 @@ Partial Public Class frmPrincipal
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Mostra a foto do arquivo Caminho, que fica em PastaServidor ("" deixa a área em branco).
+    ''' O arquivo é achado sem distinguir maiúsculas: quem chama passa imagens\clientes, e o
+    ''' arquivo que File.Exists achou está em Imagens\Clientes.
+    ''' </summary>
     Private Sub MostraFoto(ByVal Caminho As String)
-        Imagem.ImageLocation = Caminho
+        If Caminho = "" Then
+            Imagem.Image = Nothing
+            Exit Sub
+        End If
+        Dim Arquivo As String = PastaServidor
+        For Each Parte As String In Caminho.Substring(PastaServidor.Length).Split({"\"c, "/"c}, StringSplitOptions.RemoveEmptyEntries)
+            Arquivo = IO.Directory.GetFileSystemEntries(Arquivo).First(Function(Item) String.Compare(IO.Path.GetFileName(Item), Parte, True) = 0)
+        Next
+        Imagem.Image = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(Arquivo)))
     End Sub
 
     Private Sub Button1_Click_1(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button1.Click
