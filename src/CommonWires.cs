@@ -119,11 +119,11 @@ namespace BELVIFEN
 			}
 			else
 			{
-				if (nan.ever || result.ever)
+				if (nan.ever || result != null && result.ever)
 				{
 					link.man.set_prop(0, 0, 1);
 				}
-				else if (result.never)
+				else if (result == null || result.never)
 				{
 					_module.make_let(link.man, nan);
 					link.man.set_prop(0, 1, 0);
@@ -215,7 +215,7 @@ namespace BELVIFEN
 					{
 						results.set_prop(0, 0, 1);
 					}
-					else if (@in.never)
+					else if (@in == null || @in.never)
 					{
 						_module.make_let(results, nan);
 						results.set_prop(0, 1, 0);
@@ -1129,7 +1129,7 @@ namespace BELVIFEN
 				else if (_link.of != null && ((_link.of.width == 0) && ((_link.of.bias != 0)))
 						|| _link.uf != null && ((_link.uf.width == 0) && ((_link.uf.bias != 0))))
 				{
-					_over = _link.nan;
+					_over = _module.not(_link.nan);
 				}
 				else
 				{
