@@ -19,6 +19,7 @@ namespace BELVIFEN {
 		public CompileCommons(string entry) {
 			this.entry = entry;
 			inlinks = new List<Link>();
+			inports = new List<Link>();
 			nonstop = false;
 		}
 
