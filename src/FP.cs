@@ -199,11 +199,11 @@ namespace BELVIFEN {
             case 1:
             // A negated second operand flips the operator to "-" and sets mod_neg, which is passed
             // only to the second operand's vlog_str in the two-operand case.
-            if (right_mod_wire1.neg) {
+            if (right_mod_wire1 != null && right_mod_wire1.neg) {
                 code_str = "{0} - {1}"; //// +- 1
                 mod_neg = true;
             }
-            else if (right_mod_wire1.wire == null && right_mod_wire1.value < 0) {
+            else if (right_mod_wire1 != null && right_mod_wire1.wire == null && right_mod_wire1.value < 0) {
                 code_str = "{0} - {1}"; //// +- 2
                 // Only the local dup is changed, so the node's own right_wires keep their value.
                 right_mod_wire1.invert_value();
@@ -221,11 +221,11 @@ namespace BELVIFEN {
             case 2:
             // Subtraction mirrors the add cases: a negated or negative-constant second operand
             // turns "-" into "+".
-            if (right_mod_wire1.neg) {
+            if (right_mod_wire1 != null && right_mod_wire1.neg) {
                 code_str = "{0} + {1}"; //// +- 4
                 mod_neg = true;
             }
-            else if (right_mod_wire1.wire == null && right_mod_wire1.value < 0) {
+            else if (right_mod_wire1 != null && right_mod_wire1.wire == null && right_mod_wire1.value < 0) {
                 code_str = "{0} + {1}"; //// +- 5
                 right_mod_wire1.invert_value();
             }
@@ -288,7 +288,7 @@ namespace BELVIFEN {
                 code_str = "{0} ? {1} : {2}";
                 // A select condition wider than one bit is only reported into list; code is still
                 // generated.
-                if (right_mod_wire.mod_width != 1) {
+                if (right_mod_wire != null && right_mod_wire.mod_width != 1) {
                     if (list != null) list.Add(string.Format("eq_str: width({0}) of sel({1}) != 1", right_mod_wire.mod_width, right_mod_wire.fstr(list)));
                 }
                 // The condition gets width -1, while both data operands take the result width
