@@ -76,9 +76,9 @@ namespace BELVIFEN
             foreach (WirePair pair in module.inports)
             {
                 // From here on, args and params_belvifen must stay index-aligned. Every branch that
-                // adds to args also adds to params_belvifen, except this null case, and the joining
+                // adds to args also adds to params_belvifen, including this null case, and the joining
                 // loop below reads params_belvifen[i] for each args[i].
-                if (pair.local == null) { args.Add("error"); continue; }
+                if (pair.local == null) { args.Add("error"); params_belvifen.Add(""); continue; }
 
                 Wire wire = pair.local;
                 // Inactive non-constant inputs are left out of both lists entirely, so they never
@@ -125,7 +125,7 @@ namespace BELVIFEN
             }
             foreach (WirePair pair in module.outports)
             {
-                if (pair.local == null) { args.Add("error"); continue; }
+                if (pair.local == null) { args.Add("error"); params_belvifen.Add(""); continue; }
 
                 Wire wire = pair.local;
                 if (wire.width == 0)
@@ -221,7 +221,7 @@ namespace BELVIFEN
                     // Constant inputs of a child are not connected, and inactive ones are dropped
                     // from the instance as well.
                     if (pair.local != null && pair.local.width == 0) { continue; } // local 始点の定数入力ポートは接続しない
-                    if (!pair.local.active) { continue; }
+                    if (pair.local != null && !pair.local.active) { continue; }
                     string ex_name = pair.external != null ? pair.external.name : "null";
                     string local_name = pair.local != null ? pair.local.name : "null";
                     pairs.Add("." + local_name + "(" + ex_name + ")");
