@@ -759,7 +759,7 @@ namespace BELVIFEN
 			if (index >= test_vectors.Count) {
 				list.Add( "*** error(inc_vector_value): index(" + index + ") > vector_count(" + test_vectors.Count + ")" );
 				returned_2 = false;
-			} else if (test_vectors[index].value < test_vectors[index].to) {
+			} else if (test_vectors[index].value + test_vectors[index].step <= test_vectors[index].to) {
 				test_vectors[index].value += test_vectors[index].step;
 				returned_2 = true;
 			} else {
