@@ -246,7 +246,9 @@ namespace BELVIFEN
                             { // left copiable
                                 bool ng = rt.neg;
                                 bool nt = rt.not;
+                                Node wk2 = rt.node;
                                 rt.copy(left);
+                                rt.node = wk2;
                                 if (nt) rt.invert_not();
                                 if (ng)
                                 {
@@ -503,6 +505,15 @@ namespace BELVIFEN
 
 
         /// <summary>
+        /// The path up to the first '.' of its file name; the folders are kept whole.
+        /// </summary>
+        static string cut_ext(string path)
+        {
+            int dot = path.IndexOf('.', path.Length - System.IO.Path.GetFileName(path).Length);
+            return dot >= 0 ? path.Substring(0, dot) : path;
+        }
+
+        /// <summary>
         /// Saves only the text of the view shown now. A non-empty key goes through open_outfile
         /// with the extension for that view. An empty key asks for a path with a dialog.
         /// </summary>
@@ -515,9 +526,7 @@ namespace BELVIFEN
             }
             else if (key != "")
             {
-                // The key is cut at its first '.', so a dot in a directory name also truncates the
-                // path.
-                if (key.IndexOf('.') >= 0) key = key.Substring(0, key.IndexOf('.'));
+                key = cut_ext(key);
                 top_name = key;
                 if (disp_text == "mhdl")
                 {
@@ -583,9 +592,7 @@ namespace BELVIFEN
                         MessageBox.Show("file cannot open", "OK?");
                         return;
                     }
-                    // top_name becomes the chosen path up to its first '.', matching how open_file
-                    // derives it.
-                    top_name = sd.FileName.IndexOf('.') >= 0 ? sd.FileName.Substring(0, sd.FileName.IndexOf('.')) : sd.FileName;
+                    top_name = cut_ext(sd.FileName);
                     sw = new System.IO.StreamWriter(sd.FileName);
                     sw.Write(mhdl_text);
                     sw.Close();
@@ -600,7 +607,7 @@ namespace BELVIFEN
                         MessageBox.Show("file cannot open", "OK?");
                         return;
                     }
-                    top_name = sd.FileName.IndexOf('.') >= 0 ? sd.FileName.Substring(0, sd.FileName.IndexOf('.')) : sd.FileName;
+                    top_name = cut_ext(sd.FileName);
                     sw = new System.IO.StreamWriter(sd.FileName);
                     sw.Write(func_text);
                     sw.Close();
@@ -615,7 +622,7 @@ namespace BELVIFEN
                         MessageBox.Show("file cannot open", "OK?");
                         return;
                     }
-                    top_name = sd.FileName.IndexOf('.') >= 0 ? sd.FileName.Substring(0, sd.FileName.IndexOf('.')) : sd.FileName;
+                    top_name = cut_ext(sd.FileName);
                     sw = new System.IO.StreamWriter(sd.FileName);
                     sw.Write(node_text);
                     sw.Close();
@@ -630,7 +637,7 @@ namespace BELVIFEN
                         MessageBox.Show("file cannot open", "OK?");
                         return;
                     }
-                    top_name = sd.FileName.IndexOf('.') >= 0 ? sd.FileName.Substring(0, sd.FileName.IndexOf('.')) : sd.FileName;
+                    top_name = cut_ext(sd.FileName);
                     sw = new System.IO.StreamWriter(sd.FileName);
                     sw.Write(vlog_text);
                     sw.Close();
@@ -645,7 +652,7 @@ namespace BELVIFEN
                         MessageBox.Show("file cannot open", "OK?");
                         return;
                     }
-                    top_name = sd.FileName.IndexOf('.') >= 0 ? sd.FileName.Substring(0, sd.FileName.IndexOf('.')) : sd.FileName;
+                    top_name = cut_ext(sd.FileName);
                     sw = new System.IO.StreamWriter(sd.FileName);
                     sw.Write(log_text);
                     sw.Close();
@@ -935,9 +942,7 @@ namespace BELVIFEN
             init();
             full_name = od.FileName;
             compile_commons.fname = full_name;
-            // This assumes the name contains a '.'. The dialog filter makes .mhdl the expected
-            // case.
-            top_name = full_name.Substring(0, full_name.IndexOf('.'));
+            top_name = cut_ext(full_name);
             System.IO.StreamReader wk = new System.IO.StreamReader(od.FileName);
             while (true)
             {
