@@ -365,15 +365,29 @@ namespace BELVIFEN
 			target   = src.target;
 			maximum  = src.maximum;
 			minimum  = src.minimum;
+			pre_shift = src.pre_shift;
 			box.Clear();
 			foreach(var bp in src.box) {
 				box.Add(new Parts(bp));
 			}
+			foreach(var bp in box) {
+				bp._first_parts = map_parts(src, bp._first_parts);
+				bp._prev_parts  = map_parts(src, bp._prev_parts);
+				bp._cur_parts   = map_parts(src, bp._cur_parts);
+				bp._curs_parts  = map_parts(src, bp._curs_parts);
+				bp._next_parts  = map_parts(src, bp._next_parts);
+			}
+		}
+
+		private Parts map_parts(PartsBox src, Parts parts)
+		{
+			int idx = parts == null ? -1 : src.box.IndexOf(parts);
+			return idx < 0 ? parts : box[idx];
 		}
 
 		public static List<PartsBox> generate(long const_val, IndentedList list, Eiviron eiviron)
 		{
-			long       number = const_val;
+			long       number = const_val < 0 ? -const_val : const_val;
 			PartsBox   box;
 			List<PartsBox> parts_boxes = new List<PartsBox>();
 			List<long> extra  = new List<long>();
@@ -398,7 +412,6 @@ namespace BELVIFEN
 				}
 				extra.Add(box.last_parts.value << box.pre_shift);
 				cnt    += box.box.Count - 1;			//calc doesn't count 1st element
-				box.pre_shift += pre_shift;
 				parts_boxes.Add(box);
 				number >>= const_mul_bits;
 				pre_shift += const_mul_bits;
