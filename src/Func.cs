@@ -51,10 +51,10 @@ namespace BELVIFEN
                 return true;
             }
 
-            // The list is shared and never popped, so it accumulates every func visited. The loop
-            // walks this same list, not this func's own funcs.
+            // The list is the current call path: this func is pushed before its own contained
+            // funcs are walked and popped afterwards.
             funcs.Add(this);
-            foreach(Func func in funcs)
+            foreach(Func func in this.funcs)
             {
                 if(func == this)
                 {
@@ -65,6 +65,7 @@ namespace BELVIFEN
                     return true;
                 }
             }
+            funcs.RemoveAt(funcs.Count - 1);
             return false;
         }
     }
