@@ -56,14 +56,15 @@ namespace BELVIFEN
 
 		        int end = line0.IndexOf("*/");
 		        if(end < 0){
-		            end = line0.Length;
+		            line0 = line0.Substring(0, start);
+		            break;
 		        }
 		        else if(end < start){
-		            line0 = line0.Substring(0, end-1) + line0.Substring(end + 2, line0.Length - end - 2);
+		            line0 = line0.Substring(0, end) + line0.Substring(end + 2, line0.Length - end - 2);
 		            continue;
 		        }
-		        if(start > 0 && start < end){
-		            line0 = line0.Substring(0, start-1) + line0.Substring(end + 2, line0.Length - end - 3);
+		        if(start >= 0 && start < end){
+		            line0 = line0.Substring(0, start) + line0.Substring(end + 2, line0.Length - end - 2);
 		        }
 
 		    }
@@ -96,9 +97,9 @@ namespace BELVIFEN
 		        // compacted array.
 		        if(k == 0){ continue; }
 		        if(k > 0){
-		            // The cut keeps characters 0..k-2, so the character just before "//" is
-		            // dropped along with the comment.
-		            line = line.Substring(0, k-1);
+		            // The cut keeps characters 0..k-1, so only "//" and what follows it are
+		            // dropped.
+		            line = line.Substring(0, k);
 		        }
 
 		        // Trailing spaces are trimmed, but at least one character is always kept, so a
@@ -107,26 +108,27 @@ namespace BELVIFEN
 		            line = line.Substring(0, line.Length-1);
 		        }
 
-		        // Kept lines are packed toward the front in place, but the array keeps its length,
-		        // so entries from index j on still hold the old unprocessed lines.
+		        // Kept lines are packed toward the front in place, and the array is then cut
+		        // to the j kept lines.
 		        lines[j] = line;
 		        j++;
 		    }
+		    Array.Resize(ref lines, j);
 
 		    Regex reg = new Regex("[,(=.]");
 
 		    for(int i = 0; i < lines.Length; i++){
 		        // A line ending in ',', '(', '=' or '.' continues on the next line: the two are
-		        // joined and the rest shift up by one. If the last entry ends this way, lines[i+1]
-		        // is past the end of the array.
-		        if(lines[i].Length > 0 && reg.IsMatch(lines[i].Substring(lines[i].Length-1,1)) ){
+		        // joined and the rest shift up by one. The last entry has no next line to join.
+		        if(i + 1 < lines.Length && lines[i].Length > 0 && reg.IsMatch(lines[i].Substring(lines[i].Length-1,1)) ){
 		            lines[i] = lines[i] + lines[i+1];
 		            for(int j0 = i+1; j0 < lines.Length - 1; j0++){
 		                lines[j0] = lines[j0+1];
 		            }
-		            // Together with the loop's i++, this skips the line that follows the joined
-		            // one, so a third continuation line is not joined.
-		            i = i + 1;
+		            Array.Resize(ref lines, lines.Length - 1);
+		            // Together with the loop's i++, this checks the joined line again, so a
+		            // third continuation line is joined too.
+		            i = i - 1;
 		        }
 		    }
 		    return lines;
@@ -170,7 +172,7 @@ namespace BELVIFEN
 		            int start = lin.IndexOf("/*");
 		            if(start < 0){ break; }
 		            if(start > 0){
-		                line = line + lin.Substring(0, start-1);
+		                line = line + lin.Substring(0, start);
 		            }
 		            // Module1.decom1 is given the whole source and idx by reference, so it can
 		            // move idx forward when a comment runs past this line.
@@ -182,8 +184,7 @@ namespace BELVIFEN
 		        int i = line.IndexOf("//");
 		        if(i >= 0){
 		            if(i != 0){
-		                // As in uniform_lines, the character just before "//" is dropped too.
-		                line = line.Substring(0, i-1);
+		                line = line.Substring(0, i);
 		            }
 		            else{
 		                line = "";
@@ -201,8 +202,7 @@ namespace BELVIFEN
 
 		/// <summary>
 		/// Walks the called functions depth first. alloc_names gathers every name on the current
-		/// path and on paths already visited, and nothing is ever removed from it, so a function
-		/// reached twice along separate paths is also reported as recursive. The error goes to this
+		/// path, and a name is removed again once its calls have been walked. The error goes to this
 		/// tree's own errors, not to the compile_errors argument.
 		/// </summary>
 		public bool rec_check(List<string> alloc_names, IndentedList list, Errors compile_errors)
@@ -219,11 +219,13 @@ namespace BELVIFEN
 		        // this check.
 		        if(alloc_ft.name == name){ continue; }
 		        // search returns null for a function that is not user-defined, such as a std_funcs
-		        // entry. The call on that null result is not guarded.
-		        if(search(alloc_ft.name).rec_check(alloc_names, list, errors)){
+		        // entry, and such a call is skipped.
+		        FuncTree callee = search(alloc_ft.name);
+		        if(callee != null && callee.rec_check(alloc_names, list, errors)){
 		            return true;
 		        }
 		    }
+		    alloc_names.Remove(name);
 		    return false;
 		}
 
@@ -666,8 +668,11 @@ namespace BELVIFEN
 		        return rlt;
 		    }
 
-		    // The operand is lowered before the '-' '-' check below. That check returns early, so
-		    // the operand's allocations stay in alloc_fts while this node is dropped.
+		    // A double negation cancels before the operand is lowered: -(-x) is lowered as x into
+		    // out0, so no allocation is made for the inner '-'.
+		    if(ope.str == "-" && term.ope_term != null && term.ope_term.ope.str == "-"){
+		        return alloc_term(out0, term.ope_term.term, line_idx);
+		    }
 		    right = alloc_term(null, term, line_idx);
 
 		    if(out0 == null){
@@ -1051,8 +1056,8 @@ namespace BELVIFEN
 
 		/// <summary>
 		/// With one link, it is returned as it is and no node is made. Larger lists are folded
-		/// pairwise, as in alloc_add_sub_ex. The inner nodes honour use_logic_mul, but the final
-		/// node is always _mul.
+		/// pairwise, as in alloc_add_sub_ex. All nodes, the final one included, honour
+		/// use_logic_mul.
 		/// </summary>
 		public LinkFT alloc_mul_ex(LinkFT out0, List<LinkFT> links, int line_idx, FuncTree func)
 		{
@@ -1105,7 +1110,7 @@ namespace BELVIFEN
 		        out0 = tmp_link(links[0].line_idx, links[0].func);
 		    }
 		    AllocFT alloc = new AllocFT(out0, links[0].line_idx);
-		    alloc.name = "_mul";
+		    alloc.name = eiviron.use_logic_mul ? "_mull" : "_mul";
 		    alloc.inlinks.Add(links[0]);
 		    if(links.Count > 1){
 		        alloc.inlinks.Add(links[1]);
@@ -1447,8 +1452,8 @@ namespace BELVIFEN
 		                state = 0;
 		            }
 		            else{
-		                // Any other token is emitted alone, and the pending str is overwritten. A
-		                // sign with nothing after it in state 0 is therefore lost.
+		                // Any other token is emitted alone, after any pending sign held in str.
+		                if(str != ""){ answer.Add(str); }
 		                str = (idx < link_list.Count ? link_list[idx++] : "$");
 		                answer.Add(str);
 		                str = "";
