@@ -44,6 +44,7 @@ namespace BELVIFEN {
             _man = new Wire(name, module);
             _dests = new List<Func>();
             this.copy(link);
+            this.name = name;
         }
 
         public Link(Var var) {
@@ -89,6 +90,12 @@ namespace BELVIFEN {
                     this.uf = new Wire(src.name + "_uf", true, src.man.module);
                 }
                 this.uf.copy(src.uf);
+            }
+            if (src.nan != null) {
+                if (this.nan == null) {
+                    this.nan = new Wire(src.name + "_nan", true, src.man.module);
+                }
+                this.nan.copy(src.nan);
             }
         }
         /// <summary>
