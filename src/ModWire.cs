@@ -601,11 +601,16 @@ namespace BELVIFEN
 				_certain = _wire.certain;
 				long maximum, minimum;
 
-				// Reduction or not results lie in 0..1, or -1..0 when negated.
+				// Reduction or not results lie in 0..1, or -1..0 when negated, shifted left by
+				// lg_right.
 				if( _ope != 0 || _not || _notnot )
 				{
-					minimum = (neg) ? -1 : 0;
-					maximum = (neg) ? 0 : 1;
+					long one = Uty.ex_val( 1, _lg_right, _module );
+					minimum = (neg) ? -one : 0;
+					maximum = (neg) ? 0 : one;
+					_minimum = minimum;
+					_maximum = maximum;
+					_bias = 0;
 					if( _wire.bias != 0 ){
 						_module._list.Add( string.Format( "*** error(set_wire_values): reduction ope on bias at module({0}), mod_wire({1})", _module.name, this ) );
 					}
