@@ -393,7 +393,7 @@ namespace BELVIFEN {
                         double nv = 1.0/ ((den.man.bias<0)? -den.man.bias:
                             den.man.bias);
                         int ps = Uty.flog2((den.man.bias<0)? -den.man.bias : 
-                            den.man.bias) * out_n;
+                            den.man.bias) + out_n;
                         // Division by a constant becomes a multiply by the reciprocal rounded up,
                         // scaled by 2^ps. The exponent is then lowered by ps to undo the scale.
                         double fv = nv * Util.exp2(ps);
