@@ -174,6 +174,8 @@ namespace BELVIFEN {
 					x = bb;
 					n = bd;
 				}
+				else
+					n = bd;
 			}
 			return n;
 		}
