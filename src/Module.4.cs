@@ -215,12 +215,14 @@ namespace BELVIFEN
 			else
 			{
 				res = new_flag(name);
-				if (right1.ope == (int)EnOpe.WIRE) right1.set_redor();
-				if (right2.ope == (int)EnOpe.WIRE) right2.set_redor();
-				if (inv1) right1.invert_not();
-				if (inv2) right2.invert_not();
+				ModWire rt1 = dup(right1);
+				ModWire rt2 = dup(right2);
+				if (right1.ope == (int)EnOpe.WIRE) rt1.set_redor();
+				if (right2.ope == (int)EnOpe.WIRE) rt2.set_redor();
+				if (inv1) rt1.invert_not();
+				if (inv2) rt2.invert_not();
 
-				mod_node((int)EnOpe.D_MPX1, res, cond, right1, right2);
+				mod_node((int)EnOpe.D_MPX1, res, cond, rt1, rt2);
 			}
 			return res;
 		}
@@ -271,12 +273,14 @@ namespace BELVIFEN
 			else
 			{
 				@out.set_prop(true, 0L, 1L, 0L);
-				if (right1.ope == (int)EnOpe.WIRE) right1.set_redor();
-				if (right2.ope == (int)EnOpe.WIRE) right2.set_redor();
-				if (inv1) right1.invert_not();
-				if (inv2) right2.invert_not();
+				ModWire rt1 = dup(right1);
+				ModWire rt2 = dup(right2);
+				if (right1.ope == (int)EnOpe.WIRE) rt1.set_redor();
+				if (right2.ope == (int)EnOpe.WIRE) rt2.set_redor();
+				if (inv1) rt1.invert_not();
+				if (inv2) rt2.invert_not();
 
-				mod_node((int)EnOpe.B_AND, @out, right1, right2);
+				mod_node((int)EnOpe.B_AND, @out, rt1, rt2);
 			}
 		}
 		public Wire and_flag(string name, Wire right1, bool inv1, Wire right2, bool inv2)
