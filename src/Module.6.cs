@@ -554,7 +554,7 @@ namespace BELVIFEN
             if(cnt.sd) {
                 long qq = Uty.exp2(cnt.width - 1);
                 // Writing _out in this case assumes no later stage will overwrite it.
-                if(cnt.width == 0 && cnt.bias == 0) {
+                if(cnt.width == 1 && cnt.bias == 0) {
                     wire3 = _out;
                 } else {
                     wire3 = new Wire(String.Format("{0}_s", name), wire.certain,
@@ -566,7 +566,7 @@ namespace BELVIFEN
             if(cnt.bias != 0) {
                 // With no variable count bits, the bias stage is the final one and may write _out
                 // directly.
-                if(cnt.width == 0) {
+                if(cnt.width == (cnt.sd ? 1 : 0)) {
                     _out1 = _out;
                 } else {
                     _out1 = new Wire(String.Format("{0}_b", name), wire.certain,
