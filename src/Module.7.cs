@@ -91,9 +91,9 @@ namespace BELVIFEN
                         else
                         {
                             // With both inputs inverted, !a & !b equals !(a | b), so this emits
-                            // or_not and marks the result as inverted. This relies on or_not's
-                            // output being the complement of the OR.
-                            or_not(tmp_wire2, or_bit.wire1, or_bit.wire2);
+                            // or and marks the result as inverted. The pending inversion is
+                            // absorbed by the next gate.
+                            or(tmp_wire2, or_bit.wire1, or_bit.wire2);
                             or_in_wl.Add(new FlagWire(tmp_wire2, true));
                         }
                     }
@@ -196,7 +196,7 @@ namespace BELVIFEN
                             }
                             else
                             {
-                                or_not(tmp_wire1, unflagged_bit.wire1, unflagged_bit.wire2);
+                                or(tmp_wire1, unflagged_bit.wire1, unflagged_bit.wire2);
                                 unflagged_in_wl.Add(new FlagWire(tmp_wire1, true));
                             }
                         }
@@ -812,10 +812,10 @@ namespace BELVIFEN
                 return;
             }
             // A constant zero operand yields a constant 0. A null operand also reaches this branch
-            // and is then dereferenced.
+            // and yields a constant 0 as well.
             if (in1 == null || in1.width == 0 && in1.bias == 0 || in2 == null || in2.width == 0 && in2.bias == 0)
             {
-                @out.set_prop(in1.certain && in2.certain, 0, 0, 0);
+                @out.set_prop((in1 == null || in1.certain) && (in2 == null || in2.certain), 0, 0, 0);
                 return;
             }
 
@@ -1078,7 +1078,7 @@ namespace BELVIFEN
             }
             if (in1 == null || in1.width == 0 && in1.bias == 0 || in2 == null || in2.width == 0 && in2.bias == 0)
             {
-                @out.set_prop(in1.certain && in2.certain, 0, 0, 0);
+                @out.set_prop((in1 == null || in1.certain) && (in2 == null || in2.certain), 0, 0, 0);
                 return;
             }
 
@@ -1254,7 +1254,7 @@ namespace BELVIFEN
             // This path does not return early, so the end marker is still written.
             if (in1 == null || in1.width == 0 && in1.bias == 0)
             {
-                @out.set_prop(in1.certain, 0, 0, 0);
+                @out.set_prop(in1 == null || in1.certain, 0, 0, 0);
             }
             else if (in1.width == 0)
             {
@@ -1281,7 +1281,7 @@ namespace BELVIFEN
             }
             if (in1 == null || in1.width == 0 && in1.bias == 0)
             {
-                @out.set_prop(in1.certain, 0, 0, 0);
+                @out.set_prop(in1 == null || in1.certain, 0, 0, 0);
                 return;
             }
 
