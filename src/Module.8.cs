@@ -422,7 +422,7 @@ namespace BELVIFEN
 
             @out.set_prop(certain, minimum, maximum, 0);
             sel = mod_sgn(simple(cond));
-            out2 = mod_s_wire(in2);
+            out2 = mod_s_wire(in2, ex_right2);
             mpx(@out, sel, mod_s_wire(const1, true), out2);
         }
         public void if_sgn(Wire @out, Wire cond, long const1, Wire in2)
