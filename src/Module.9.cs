@@ -261,13 +261,13 @@ namespace BELVIFEN {
         // A constant input gives a constant output: only the bias is shifted.
         if (in1.width == 0) {
           out1.minimum = out1.maximum = 0;
-          out1.bias = (right) ? Uty.ex_val(in1.bias, -width, this) : Uty.ex_val(in1.bias, width, this);
+          out1.bias = Uty.ex_val(in1.bias, width, this);
           return;
         }
         if (in1.bias == 0) {
           if (right) {
-            out1.minimum = Uty.ex_val(in1.minimum, -width, this);
-            out1.maximum = Uty.ex_val(in1.maximum, -width, this);
+            out1.minimum = Uty.ex_val(in1.minimum, width, this);
+            out1.maximum = Uty.ex_val(in1.maximum, width, this);
             out1.bias = 0;
           } else {
             out1.minimum = Uty.ex_val(in1.minimum, width, this);
@@ -344,9 +344,9 @@ namespace BELVIFEN {
       // If either operand is empty, the result is the other operand's sign as produced by mod_sgn;
       // otherwise it is the exclusive-or of both msbs.
       if (in1 == null || (in1.width == 0 && in1.bias == 0)) {
-        out1 = let(name, mod_sgn(in1));
-      } else if (in2 == null || (in2.width == 0 && in2.bias == 0)) {
         out1 = let(name, mod_sgn(in2));
+      } else if (in2 == null || (in2.width == 0 && in2.bias == 0)) {
+        out1 = let(name, mod_sgn(in1));
       } else {
         out1 = exor_flag(name, in1.msb(), false, in2.msb(), false);
       }
@@ -402,7 +402,7 @@ namespace BELVIFEN {
         _list.Add(String.Format("*** error(make_add_sgn): out is null. in1({0}), in2({1})", in1, in2));
       } else {
         // Biased inputs are reported but still processed.
-        if (in1.bias != 0 || in2.bias != 0) {
+        if ((in1 != null && in1.bias != 0) || (in2 != null && in2.bias != 0)) {
           _list.Add(String.Format("*** error(make_add_sgn): in1({0}) or in2({1}) has bias", in1, in2));
         }
         if (((in1 == null || (in1.width == 0 && in1.bias == 0)) && ((in2 == null || (in2.width == 0 && in2.bias == 0))))) {
