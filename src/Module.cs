@@ -322,7 +322,7 @@ namespace BELVIFEN
 				wire = usedWire;
 				// Wires of width zero hold only a constant bias, so they need no driver and are
 				// never reported as undefined.
-				if (wire.width == 0)
+				if (wire == null || wire.width == 0)
 				{
 					continue;
 				}
@@ -791,7 +791,7 @@ namespace BELVIFEN
 					{
 						certainFlag = 0;
 					}
-					this.add(left.wire, this.mod_wire(right1.wire, right1.fp - left.fp, certainFlag), this.mod_wire(right2.value, right2.certain));
+					this.add(left.wire, this.mod_wire(right1.wire, right1.fp - left.fp), this.mod_wire(right2.value, right2.certain));
 				}
 			}
 			else if (right1.wire == null && right2.wire == null)
@@ -854,7 +854,7 @@ namespace BELVIFEN
 				{
 					certainFlag = 0;
 				}
-				this.add(left.wire, this.mod_wire(right1.wire, right1.fp - left.fp, certainFlag), this.mod_wire(right2.value, right2.certain));
+				this.add(left.wire, this.mod_wire(right1.wire, right1.fp - left.fp), this.mod_wire(right2.value, right2.certain));
 			}
 			else if (right1.wire == null && right2.wire == null)
 			{
@@ -1191,9 +1191,9 @@ namespace BELVIFEN
 				}
 				modWire.set_mod_values(this._list);
 				left.set_prop(certain, modWire.minimum, modWire.maximum, modWire.bias);
-				if (left.certain)
+				if (left.certain && mw.wire != null)
 				{
-					left.guaranteed_bits = mw.wire.guaranteed_bits - mw.lg_right - mw.st_right;
+					left.guaranteed_bits = mw.wire.guaranteed_bits - mw.lg_right + mw.st_right;
 				}
 				this.mod_node(1, left, modWire);
 			}
@@ -1321,7 +1321,7 @@ namespace BELVIFEN
 				wire = this.new_wire(name, right1.certain, modWire.minimum, modWire.maximum, modWire.bias);
 				if (wire.certain)
 				{
-					wire.guaranteed_bits = right1.wire.guaranteed_bits - right1.lg_right - right1.st_right;
+					wire.guaranteed_bits = right1.wire.guaranteed_bits - right1.lg_right + right1.st_right;
 				}
 				this.mod_node(1, wire, modWire);
 				result = wire;
