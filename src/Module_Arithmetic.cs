@@ -100,7 +100,7 @@ namespace BELVIFEN
     }
 
     /// <summary>
-    /// Multiplies by a power of two as a left shift by log2(pow_val), negated when neg_val is set.
+    /// Multiplies by a power of two as a left shift by its exponent, negated when neg_val is set.
     /// The output is certain only when both the input and the flag are.
     /// </summary>
     public void mul_pow2(Wire out_, Wire in1, int pow_val,
@@ -114,9 +114,9 @@ namespace BELVIFEN
       else
       {
         if (neg_val)
-          let_neg(out_, mod_wire(in1,Uty.log2(pow_val)));
+          let_neg(out_, mod_wire(in1,Uty.log2(pow_val-1)));
         else
-          let(out_, mod_wire(in1,Uty.log2(pow_val)));
+          let(out_, mod_wire(in1,Uty.log2(pow_val-1)));
 
         out_.certain = (in1.certain && certain);
       }
@@ -145,9 +145,9 @@ namespace BELVIFEN
       else
       {
         if (neg_val)
-          out_ = let_neg(name, mod_wire(in1,Uty.log2(pow_val)));
+          out_ = let_neg(name, mod_wire(in1,Uty.log2(pow_val-1)));
         else
-          out_ = let(name, mod_wire(in1,Uty.log2(pow_val)));
+          out_ = let(name, mod_wire(in1,Uty.log2(pow_val-1)));
 
         out_.certain = (in1.certain && certain);
       }
@@ -156,8 +156,8 @@ namespace BELVIFEN
     }
 
     /// <summary>
-    /// Multiplies by a constant. A negative constant is made positive and flips neg_val; orig keeps
-    /// the caller's neg_val for the final step. Zero gives a constant 0 output.
+    /// Multiplies by a constant. A negative constant is made positive and flips neg_val. Zero gives
+    /// a constant 0 output.
     /// </summary>
     public void mulc(Wire out_, Wire in1, long const_val,
                      [MarshalAs(UnmanagedType.U1)]bool neg_val,
@@ -170,7 +170,6 @@ namespace BELVIFEN
       List<PartsBox> lpb = null;
       PartsBox pb = null;
       List<FPWire> lfpw = null;
-      bool orig = neg_val;
 
       if (out_ == null)
       {
@@ -195,11 +194,14 @@ namespace BELVIFEN
         }
         else if (const_val == 1)
         {
-          let(out_, mod_wire(in1));
+          if (neg_val)
+            let_neg(out_, mod_wire(in1));
+          else
+            let(out_, mod_wire(in1));
         }
         else if (Uty.is_pow2(const_val))
         {
-          // The shift amount here is log2(const_val-1), unlike mul_pow2, which uses log2(pow_val).
+          // Uty.log2 counts bits, so log2(const_val-1) is the power of two, as in mul_pow2.
           if (neg_val)
             let_neg(out_, mod_wire(in1,Uty.log2(const_val-1)));
           else
@@ -261,12 +263,7 @@ namespace BELVIFEN
 
           if (neg_val)
           {
-            // When the caller asked for negation and the sign was not flipped by a negative
-            // constant, the result is 1 minus the sum, not the plain negation.
-            if (orig)
-              sub(out_,mod_wire((long)1,true),sum_up(lfpw));
-            else
-              let_neg(out_,sum_up(lfpw));
+            let_neg(out_,sum_up(lfpw));
           }
           else
           {
@@ -284,11 +281,12 @@ namespace BELVIFEN
     {
       Wire out_ = null;
 
-      // A power-of-two magnitude goes to mul_pow2. The signed const_val is passed through, so a
-      // negative power reaches mul_pow2 as pow_val <= 0.
+      // A power-of-two magnitude goes to mul_pow2. The magnitude is passed through, and a
+      // negative constant flips neg_val.
       if (Uty.is_pow2((const_val >= 0) ? const_val : -const_val))
       {
-        out_ = mul_pow2(name, in1, (int)const_val, neg_val, certain, ln);
+        out_ = mul_pow2(name, in1, (int)((const_val >= 0) ? const_val : -const_val),
+                        (const_val < 0) ? !neg_val : neg_val, certain, ln);
       }
       else
       {
@@ -317,7 +315,7 @@ namespace BELVIFEN
       }
       else if ((in1 == null) || (in1.width == 0 && in1.bias == 0))
       {
-        out_.set_prop(in1.certain,0,0,0);
+        out_.set_prop((in1 == null) || in1.certain,0,0,0);
       }
       else if (in1.width == 0)
       {
