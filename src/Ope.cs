@@ -250,8 +250,8 @@ namespace BELVIFEN {
 				dangling = ope;
 				r = this;
 			} else if (ope.level > level) {
-				// This branch reads term.ln, so a null term with a higher-level operator throws.
-				newterms = new Terms(this, term, ope, proc, term.ln);
+				// This branch uses termln, so a null term with a higher-level operator gets line -1.
+				newterms = new Terms(this, term, ope, proc, termln);
 				r = newterms;
 			} else {
 				if (term != null) {
