@@ -154,7 +154,7 @@ namespace BELVIFEN {
 		/// Mirrors Add but feeds the unflag list and flags.
 		/// </summary>
 		public void Sub(FlagNode d) {
-			if (ever) {
+			if (unflag_ever) {
 				return;
 			}
 			bool inv1_ever;
