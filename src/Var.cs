@@ -55,9 +55,9 @@ namespace BELVIFEN
             Regex IsConst = new Regex(@"^[\-\+]?[0-9]+(\.[0-9]*)?([eEdDbB][\+\-]?[0-9]+)?[eE]?$");
             string IsConstReplaceSub = "$1";
             Regex IsName = new Regex(@"^[a-zA-Z_][a-zA-Z0-9_]*$");
-            // The pattern is anchored only at the start, so any constant beginning with zeros,
-            // such as 0.5 or 01, is flagged as zero.
-            Regex IsZeroConst = new Regex(@"^0+(\.0*)?");
+            // The pattern is anchored at both ends, so only constants whose digits are all zeros
+            // are flagged as zero.
+            Regex IsZeroConst = new Regex(@"^0+(\.0*)?([eEdDbB][\+\-]?[0-9]+)?[eE]?$");
 
                 // Layer 2
             this.proc = null;
@@ -109,7 +109,7 @@ namespace BELVIFEN
             Regex IsConst = new Regex(@"^[\-\+]?[0-9]+(\.[0-9]*)?([eEdDbB][\+\-]?[0-9]+)?[eE]?$");
             string IsConstReplaceSub = "$1";
             Regex IsName = new Regex(@"^[a-zA-Z_][a-zA-Z0-9_]*$");
-            Regex IsZeroConst = new Regex(@"^0+(\.0*)?");
+            Regex IsZeroConst = new Regex(@"^0+(\.0*)?([eEdDbB][\+\-]?[0-9]+)?[eE]?$");
 
                 // Layer 1
             this.name = name;
@@ -161,7 +161,7 @@ namespace BELVIFEN
             Regex IsConst = new Regex(@"^[\-\+]?[0-9]+(\.[0-9]*)?([eEdDbB][\+\-]?[0-9]+)?[eE]?$");
             string IsConstReplaceSub = "$1";
             Regex IsName = new Regex(@"^[a-zA-Z_][a-zA-Z0-9_]*$");
-            Regex IsZeroConst = new Regex(@"^0+(\.0*)?");
+            Regex IsZeroConst = new Regex(@"^0+(\.0*)?([eEdDbB][\+\-]?[0-9]+)?[eE]?$");
 
                 // Layer 1
             this.name = name;
