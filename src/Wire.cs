@@ -384,8 +384,8 @@ namespace BELVIFEN {
             return wire_max(wire, 0, ex_right);
         }
         /// <summary>
-        /// Maximum clamped as in wire_min, but the limit is 2^ext-1 when sd and 2^(ext-1)-1
-        /// otherwise. For ext=4 that gives 15 or 7.
+        /// Maximum clamped as in wire_min, but the limit is 2^(ext-1)-1 when sd and 2^ext-1
+        /// otherwise. For ext=4 that gives 7 or 15.
         /// </summary>
         public static Int64 wire_max(Wire wire, int ex_left, int ex_right) {
             Int64 ret; Int64 res; Int64 max_of_res;
@@ -393,7 +393,7 @@ namespace BELVIFEN {
                 res = Uty.ex_val(wire.maximum, ex_right, wire.module);
                 if (ex_left < 0) {
                     int ext; ext = wire.width + ex_left + ex_right;
-                    max_of_res = Uty.exp2(wire.sd ? ext : ext - 1) - 1;
+                    max_of_res = Uty.exp2(wire.sd ? ext - 1 : ext) - 1;
                     if (res > max_of_res) {
                         res = max_of_res;
                     }
