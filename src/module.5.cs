@@ -243,8 +243,10 @@ public partial class Module {
 	if(_eiviron.nan_wire) {
 	    // NaN in a subtraction comes from flags that agree (inf - inf), the opposite of the
 	    // pairing in addition.
-	    if((in1.of != null && in2.uf != null) ||
-	       (in1.uf != null && in2.of != null) ||
+	    if((in1.of != null && in2.of != null) ||
+	       (in1.uf != null && in2.uf != null) ||
+	       (in1.of != null && in1.uf != null) ||
+	       (in2.of != null && in2.uf != null) ||
 	       in1.nan != null || in2.nan != null) {
 		l = new OrNodes();
 		l.Add(in1.nan);
@@ -427,7 +429,7 @@ public partial class Module {
 	    } else if(in1.certain && !in2.certain) {
 		adj1_exp = (int)adj_exp;
 	    } else if(!in1.certain && in2.certain) {
-		adj2_exp = (int)adj_exp;
+		adj2_exp = (int)-adj_exp;
 	    }
 	    if(adj1_exp != 0 || adj2_exp != 0) {
 		long max1, min1;
