@@ -210,8 +210,8 @@ namespace BELVIFEN
         /// <summary>
         /// Follows call nodes depth-first with the names on the current path. A repeat means
         /// recursion; it is reported and the search stops. Self-calls are skipped, so direct
-        /// self-recursion is not reported here. Names are never removed from the list, so reaching
-        /// the same function again by another path also counts as a repeat.
+        /// self-recursion is not reported here. A name is removed again once its calls have been
+        /// walked, so reaching the same function again by another path is no repeat.
         /// </summary>
         public bool rec_check(List<string> alloc_names, IndentedList list, Errors compile_errors)
         {
@@ -235,6 +235,7 @@ namespace BELVIFEN
                 if (callee != null && callee.rec_check(alloc_names, list, errors))
                     return true;
             }
+            alloc_names.Remove(name);
             return false;
         }
         /// <summary>
