@@ -63,16 +63,17 @@ namespace BELVIFEN
                 int end_pos = target.IndexOf("*/");
                 if (end_pos < 0)
                 {
-                    end_pos = target.Length;
+                    target = target.Substring(0, is_comment);
+                    break;
                 }
                 else if(end_pos < is_comment)
                 {
-                    target = target.Substring(0, end_pos - 1) + target.Substring(end_pos + 2, target.Length - end_pos - 2);
+                    target = target.Substring(0, end_pos) + target.Substring(end_pos + 2, target.Length - end_pos - 2);
                     continue;
                 }
-                if(0 < is_comment && is_comment < end_pos)
+                if(0 <= is_comment && is_comment < end_pos)
                 {
-                    target = target.Substring(0, is_comment - 1) + target.Substring(end_pos + 2, target.Length - end_pos - 3);
+                    target = target.Substring(0, is_comment) + target.Substring(end_pos + 2, target.Length - end_pos - 2);
                 }
             }
             lines = target.Split('\n');  //改行区切り
@@ -110,33 +111,34 @@ namespace BELVIFEN
                 if (j == 0)
                     continue;
                 if (j > 0)
-                    line = line.Substring(0, j - 1);
+                    line = line.Substring(0, j);
                 // A length of 1 is kept even when it is a space, so a line never becomes empty
                 // here.
                 while (line.Length > 1 && line[line.Length - 1] == ' ')
                 {
                     line = line.Substring(0, line.Length - 1);
                 }
-                // Kept lines are packed at the front; entries from k onward still hold their
-                // original uncleaned text.
+                // Kept lines are packed at the front, and the array is then cut to the k kept
+                // lines.
                 lines[k] = line;
                 k++;
             }
+            Array.Resize(ref lines, k);
             Regex r = new Regex(@"[,(=.]");
             //連続する行の処理
             for (int i = 0; i < lines.Length; i++)
             {
-                // The join reads lines[i + 1], so it depends on a following line existing.
-                if (lines[i].Length > 0 && (r.IsMatch(lines[i].Substring(lines[i].Length - 1, 1))))//行末が',(='なら
+                // The last line has no following line to join.
+                if (i + 1 < lines.Length && lines[i].Length > 0 && (r.IsMatch(lines[i].Substring(lines[i].Length - 1, 1))))//行末が',(='なら
                 {//次の行を足す
                     lines[i] = lines[i] + lines[i + 1];  //次の行を付加
                     for (j = i + 1; j < lines.Length - 1; j++)
                     {
                         lines[j] = lines[j + 1];
                     }
-                    // The appended line has been shifted out, so the loop steps past the next
-                    // index as well.
-                    i++;  //一行ずれるので
+                    Array.Resize(ref lines, lines.Length - 1);
+                    // The appended line has been shifted out, so the joined line is checked again.
+                    i--;  //一行ずれるので
                 }
             }
             return lines;
@@ -182,7 +184,7 @@ namespace BELVIFEN
                     if (m < 0)
                         break;
                     if(m > 0)
-                        line += target.Substring(0, m - 1);
+                        line += target.Substring(0, m);
                     // decom1 may consume whole lines through idx when a block comment spans
                     // several lines.
                     target = Module1.decom1(target, source, idx);
@@ -194,7 +196,7 @@ namespace BELVIFEN
                 {
                     if (m != 0)
                     {
-                        line = line.Substring(0, m - 1);
+                        line = line.Substring(0, m);
                     }
                     else
                         line = "";
@@ -1717,6 +1719,8 @@ namespace BELVIFEN
                         }
                         else
                         {
+                            if (targ != "")
+                                var_out.Add(targ);
                             targ = token;
                             i++;
                             var_out.Add(targ);  //等号とかポイントとか
