@@ -83,6 +83,53 @@ namespace CompilerTests
         }
 
         [Fact]
+        public void ProcedureCalledTwice_IsNoRecursion()
+        {
+            Form1 form = Compile("#nonstop\r\n#inport x man(0,15,0)\r\n#inport y man(0,15,0)\r\n"
+                + "z = sq(x) + sq(y)\r\nsq(v)\r\n    sq = v * v\r\n");
+
+            Assert.Empty(ErrorList(form));
+            Assert.Matches(@"\tsq_\d+ u\d+\(\.v\(x\), \.sq\(_var0\)\);", form.vlog_text);
+            Assert.Matches(@"\tsq_\d+ u\d+\(\.v\(y\), \.sq\(_var1\)\);", form.vlog_text);
+            Assert.Contains("assign z = {1'd0, _var0} + {1'd0, _var1};", form.vlog_text);
+        }
+
+        // a constant as factor (negative one, a power of two), as divisor, and under '!'
+        [Fact]
+        public void ConstantOperands_GiveProductQuotientAndNot()
+        {
+            Form1 form = Compile("#nonstop\r\n#inport a man(0,255,0)\r\np = a * -1\r\nq = a * 4\r\n");
+            Assert.Contains("assign out = -{1'd0, in2};", form.vlog_text);
+            Assert.Contains("assign out = {in2, 2'd0};", form.vlog_text);
+
+            form = Compile("#nonstop\r\n#inport a man(0,65535,0) e\r\nq = a / 100\r\n");
+            Assert.Contains("input [15:0] a,", form.vlog_text);
+            Assert.Contains("wire signed [17:0] out_nf =", form.vlog_text);
+
+            form = Compile("#nonstop\r\n#inport a man(0,15,0)\r\ny = a + !0.5\r\n");
+            Assert.Contains("assign y = a;", form.vlog_text);
+        }
+
+        // inputs with an exponent or flags: a quotient, a difference of two overflowing inputs, a
+        // comparison across exponents, and a shift by a one-bit signed count
+        [Fact]
+        public void ExponentAndFlagOperands_AreAlignedAndFlagged()
+        {
+            Form1 form = Compile("#nonstop\r\n#inport a man(0,255,0) e\r\n#inport b man(1,255,0) e\r\nq = a / b\r\n");
+            Assert.Contains("q_sft_chk = n_cb0 - d_ecb0;", form.vlog_text);
+
+            form = Compile("#nonstop\r\n#inport a man(0,255,0) of\r\n#inport b man(0,255,0) of\r\nz = a - b\r\n");
+            Assert.Contains("wire  tmp0 = in1_of & in2_of;", form.vlog_text);
+            Assert.Contains("assign out_nan = tmp0;", form.vlog_text);
+
+            form = Compile("#nonstop\r\n#inport a man(0,255,0) exp(0,0,2) e\r\n#inport b man(0,255,0)\r\nz = a < b ? 1 : 0\r\n");
+            Assert.Contains("wire signed [8:0] tmp0 = {1'd0, in1} - {3'd0, in2[7:2]};", form.vlog_text);
+
+            form = Compile("#nonstop\r\n#inport a man(0,255,0)\r\n#inport c man(-1,0,0)\r\nz = shr_all(a, c)\r\n");
+            Assert.Contains("wire [8:0] _var0 = c ? {a, 1'd0} : {1'd0, a};", form.vlog_text);
+        }
+
+        [Fact]
         public void SquareOfIntegerInput_GivesProduct()
         {
             Form1 form = Compile("#nonstop\r\n#inport a man(0,255,0)\r\np = a ^ 2\r\n");

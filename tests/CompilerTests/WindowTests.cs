@@ -179,6 +179,23 @@ namespace CompilerTests
             Assert.True(form.IsDisposed);
         }
 
+        // Save (behind the licence check) writes the source back where it was opened from, also
+        // in a folder whose name has a dot
+        [Fact]
+        public void Save_WritesTheOpenedFileInADottedFolder()
+        {
+            string folder = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "save.d");
+            System.IO.Directory.CreateDirectory(folder);
+            Form1 form = Start();
+            form.mhdl_text = "s = a + b";
+            form.ready_mhdl();
+            form.top_name = System.IO.Path.Combine(folder, "adder");
+
+            form.save_file(form.top_name);
+            Assert.Equal("s = a + b", System.IO.File.ReadAllText(System.IO.Path.Combine(folder, "adder.mhdl")));
+            Assert.Equal(System.IO.Path.Combine(folder, "adder"), form.top_name);
+        }
+
         [Theory]
         [InlineData("helpHToolStripMenuItem2_Click", "Manual")]
         [InlineData("versionVToolStripMenuItem_Click", "Version")]
