@@ -907,7 +907,7 @@ namespace BELVIFEN
 			if( st_right != 0 || st_left != 0 || ope != 0 || not ) return false;
 			// An uncertain wire may carry noise of up to 2^noise_bits - 1 either way; e.g. 3 noise
 			// bits gives -7..7, and only a range wholly outside it is reported as nonzero.
-			newsmax = ( ( !certain ) ? ( (long)Uty.exp2( noise_bits ) - 1 ) : ( (long)0 ) );
+			newsmax = ( ( !certain ) ? ( Uty.exp2( noise_bits ) - 1 ) : ( 0 ) );
 			newsmin = -newsmax;
 		    return ( s_max >= newsmin && s_min <= newsmax ) ? false : true;
 		}
@@ -920,7 +920,7 @@ namespace BELVIFEN
 			if( wire == null || wire.width == 0 ) return ( value == 0 ) ? true : false;
 			if( lg_right != 0 || ope != 0 ) return false;
 
-			newsmax = ( ( !certain ) ? ( Uty.exp2( noise_bits ) - 1 ) : ( (long)0 ) );
+			newsmax = ( ( !certain ) ? ( Uty.exp2( noise_bits ) - 1 ) : ( 0 ) );
 			newsmin = -newsmax;
 			// Reports zero only when the whole range lies within the noise band.
 			return ( s_max <= newsmax && s_min >= newsmin ) ? true : false;

@@ -457,7 +457,7 @@ namespace BELVIFEN
 			{
 				// When a slice is requested and the wire has a nonzero bias, simple() runs first
 				// so the bias is folded in before bits are dropped.
-				modWire = (wire.bias != (long)0 ? new ModWire(this.simple(wire), d_left, d_right, this) : new ModWire(wire, d_left, d_right, this));
+				modWire = (wire.bias != 0 ? new ModWire(this.simple(wire), d_left, d_right, this) : new ModWire(wire, d_left, d_right, this));
 			}
 			else
 			{
@@ -574,7 +574,7 @@ namespace BELVIFEN
 			Wire constWire = null;
 			simpleWire = null;
 			modWire = null;
-			constWire = this.tmp_wire(certain, (long)0, (long)0, const_val);
+			constWire = this.tmp_wire(certain, 0, 0, const_val);
 			simpleWire = this.simple(constWire);
 			modWire = this.mod_wire(simpleWire);
 			return modWire;
@@ -587,11 +587,11 @@ namespace BELVIFEN
 			// The sign is 0 when the range is never negative, or when there is no wire. It is 1
 			// when the range is always negative. Only a range that crosses zero needs the top bit
 			// of the simplified wire.
-			if (wire == null || wire.s_min >= (long)0)
+			if (wire == null || wire.s_min >= 0)
 			{
-				modWire = this.mod_wire((long)0, (wire != null ? wire.certain : true));
+				modWire = this.mod_wire(0, (wire != null ? wire.certain : true));
 			}
-			else if (wire.s_max >= (long)0)
+			else if (wire.s_max >= 0)
 			{
 				signBit = this.mod_bit(this.simple(wire), this.simple(wire).width - 1);
 				signBit.set_unsigned();
@@ -599,7 +599,7 @@ namespace BELVIFEN
 			}
 			else
 			{
-				modWire = this.mod_wire((long)1, wire.certain);
+				modWire = this.mod_wire(1, wire.certain);
 			}
 			return modWire;
 		}
@@ -608,11 +608,11 @@ namespace BELVIFEN
 		{
 			ModWire modWire = null;
 			ModWire result;
-			if (wire == null || wire.s_min >= (long)0)
+			if (wire == null || wire.s_min >= 0)
 			{
-				result = this.mod_wire((long)0, (wire != null ? wire.certain : true));
+				result = this.mod_wire(0, (wire != null ? wire.certain : true));
 			}
-			else if (wire.s_max >= (long)0)
+			else if (wire.s_max >= 0)
 			{
 				modWire = this.mod_bit(this.simple(wire), this.simple(wire).width - 1);
 				modWire.ex_right(ex_right);
@@ -623,7 +623,7 @@ namespace BELVIFEN
 			{
 				// A wire that is always negative yields the constant 2^ex_right, for example 8
 				// when ex_right is 3, to match the shifted sign bit of the mixed case.
-				result = this.mod_wire(Uty.exp2((long)ex_right), wire.certain);
+				result = this.mod_wire(Uty.exp2(ex_right), wire.certain);
 			}
 			return result;
 		}
@@ -678,11 +678,11 @@ namespace BELVIFEN
 				// Values within ±(2^noise_bits − 1) can't be told apart from noise. For example,
 				// with 3 noise bits the threshold is 7. A certain wire has no noise, so its
 				// threshold is 0.
-				long threshold = Uty.exp2((long)shift) - 1;
+				long threshold = Uty.exp2(shift) - 1;
 				long negThreshold = -threshold;
 				if (wire.s_min > threshold || wire.s_max < negThreshold)
 				{
-					modWire = this.mod_wire((long)1, true);
+					modWire = this.mod_wire(1, true);
 				}
 				else if (wire.s_min < negThreshold || wire.s_max > threshold)
 				{
@@ -1178,7 +1178,7 @@ namespace BELVIFEN
 			{
 				// A null source sets left to the constant 0 with the requested certainty, and no
 				// node is emitted.
-				left.set_prop(certain, (long)0, (long)0, (long)0);
+				left.set_prop(certain, 0, 0, 0);
 			}
 			else
 			{
@@ -1247,7 +1247,7 @@ namespace BELVIFEN
 			if (right1 == null)
 			{
 				// A null right makes left the certain constant 0.
-				left.set_prop(true, (long)0, (long)0, (long)0);
+				left.set_prop(true, 0, 0, 0);
 			}
 			else if (right1.wire == null)
 			{
@@ -1260,7 +1260,7 @@ namespace BELVIFEN
 				{
 					value = right1.value;
 				}
-				left.set_prop(right1.certain, (long)0, (long)0, value);
+				left.set_prop(right1.certain, 0, 0, value);
 			}
 			else
 			{
@@ -1307,7 +1307,7 @@ namespace BELVIFEN
 				{
 					value = right1.value;
 				}
-				result = this.new_wire(name, right1.certain, (long)0, (long)0, value);
+				result = this.new_wire(name, right1.certain, 0, 0, value);
 			}
 			else
 			{
