@@ -3057,7 +3057,7 @@ namespace BELVIFEN
 				nd_node_elem.Add(work_module.mod_wire(out_buf, exp_bit));
 				nd_node_elem.Add(work_module.mod_wire(out_buf));
 				wtmp = work_module.tmp_wire(true, 0, Uty.ex_val(out_buf.maximum, exp_bit, work_module), 0);
-				work_module.mod_node(8, wtmp, work_module.mod_wire_bit(get_exp, get_bit), work_module.mod_wire(out_buf, exp_bit), work_module.mod_wire(out_buf));
+				work_module.mod_node(Node.MPX, wtmp, work_module.mod_wire_bit(get_exp, get_bit), work_module.mod_wire(out_buf, exp_bit), work_module.mod_wire(out_buf));
 				out_buf = wtmp;
 				exp_bit *= 2;
 			}
@@ -3390,7 +3390,7 @@ namespace BELVIFEN
 					for(for_exp=0;for_exp<exp_buf.width;for_exp++)
 					{
 						Wire extmp = work_module.tmp_wire(true, 0, Uty.ex_val(absres.maximum, expbit, work_module), 0);
-						work_module.mod_node(8, extmp, work_module.mod_wire_bit(exp_buf, for_exp), work_module.mod_wire(absres, expbit), work_module.mod_wire(absres));
+						work_module.mod_node(Node.MPX, extmp, work_module.mod_wire_bit(exp_buf, for_exp), work_module.mod_wire(absres, expbit), work_module.mod_wire(absres));
 						absres = extmp;
 						expbit *= 2;
 					}
@@ -3868,7 +3868,7 @@ namespace BELVIFEN
 					for(for_exp=0;for_exp<exp_buf.width;for_exp++)
 					{
 						Wire extmp = work_module.tmp_wire(true, 0, Uty.ex_val(absres.maximum, expbit, work_module), 0);
-						work_module.mod_node(8, extmp, work_module.mod_wire_bit(exp_buf, for_exp), work_module.mod_wire(absres, expbit), work_module.mod_wire(absres));
+						work_module.mod_node(Node.MPX, extmp, work_module.mod_wire_bit(exp_buf, for_exp), work_module.mod_wire(absres, expbit), work_module.mod_wire(absres));
 						absres = extmp;
 						expbit *= 2;
 					}

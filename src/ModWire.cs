@@ -242,9 +242,9 @@ namespace BELVIFEN
 				val >>= st_right;
 			}
 
-			// A bare not/notnot without a reduction uses code 6 (ope_or): the value is reduced to
+			// A bare not/notnot without a reduction uses ope_or: the value is reduced to
 			// 0/1 first, then the not/notnot step applies.
-			int ope2 = ( (not || notnot) && ope == 0 ) ? 6 : ope;
+			int ope2 = ( (not || notnot) && ope == 0 ) ? Module.ope_or : ope;
 			switch( ope2 ){
 				case Module.ope_and:
 					val = ( val == Module1.mask( width ) ) ? 1 : 0;
@@ -686,7 +686,7 @@ namespace BELVIFEN
 			}else{
 				// modification
 				left_str = "";
-				int ope2 = (not || notnot) && ope == 0 ? 6 : ope;
+				int ope2 = (not || notnot) && ope == 0 ? Module.ope_or : ope;
 				if( ope2 != 0 ){
 					body_str = Module1.make_body_str( wire, st_left, st_right );
 					int size = wire.width - st_left - st_right;

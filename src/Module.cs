@@ -1195,7 +1195,7 @@ namespace BELVIFEN
 				{
 					left.guaranteed_bits = mw.wire.guaranteed_bits - mw.lg_right + mw.st_right;
 				}
-				this.mod_node(1, left, modWire);
+				this.mod_node(Node.LET, left, modWire);
 			}
 		}
 
@@ -1221,7 +1221,7 @@ namespace BELVIFEN
 				{
 					wire.guaranteed_bits = mw.wire.guaranteed_bits - mw.lg_right + mw.st_right;
 				}
-				this.mod_node(1, wire, modWire);
+				this.mod_node(Node.LET, wire, modWire);
 				result = wire;
 			}
 			else
@@ -1277,7 +1277,7 @@ namespace BELVIFEN
 				{
 					left.guaranteed_bits = right1.wire.guaranteed_bits - right1.lg_right + right1.st_right;
 				}
-				this.mod_node(1, left, modWire);
+				this.mod_node(Node.LET, left, modWire);
 			}
 		}
 
@@ -1323,7 +1323,7 @@ namespace BELVIFEN
 				{
 					wire.guaranteed_bits = right1.wire.guaranteed_bits - right1.lg_right + right1.st_right;
 				}
-				this.mod_node(1, wire, modWire);
+				this.mod_node(Node.LET, wire, modWire);
 				result = wire;
 			}
 			return result;

@@ -70,7 +70,7 @@ namespace BELVIFEN
 				mw2.invert_not();
 				// The output range is 0..1 and it keeps the operand's certainty.
 				left.set_prop(mw2.certain, 0, 1, 0);
-				mod_node(1, left, mw2);
+				mod_node(Node.LET, left, mw2);
 			}
 		}
         public Wire let_not(string name, ModWire mw)
@@ -99,7 +99,7 @@ namespace BELVIFEN
                 // The named form always marks the output exact, unlike the void form, which copies
                 // certainty from mw2.
                 wa = new_wire(name, true, 0, 1, 0);
-                mod_node(1, wa, mw2);
+                mod_node(Node.LET, wa, mw2);
                 Out = wa;
             }
             return Out;
@@ -220,7 +220,7 @@ namespace BELVIFEN
                     // The range of a sum is the sum of the ranges. For example, 0..3 plus -2..5
                     // gives -2..8, and the biases add the same way.
                     left.set_prop(cert, mw1.minimum + mw2.minimum, mw1.maximum + mw2.maximum, mw1.bias + mw2.bias);
-                    mod_node(2, left, mw1, mw2);
+                    mod_node(Node.ADD, left, mw1, mw2);
                 }
             }
         }
@@ -333,7 +333,7 @@ namespace BELVIFEN
                     mw2 = dup(right2);
                     if (neg2) mw2.invert_neg();
                     Out = new_wire(name, cert, mw1.minimum + mw2.minimum, mw1.maximum + mw2.maximum, mw1.bias + mw2.bias);
-                    mod_node(2, Out, mw1, mw2);
+                    mod_node(Node.ADD, Out, mw1, mw2);
                 }
             }
             return Out;

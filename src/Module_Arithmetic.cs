@@ -50,7 +50,7 @@ namespace BELVIFEN
                         Math.Max(x1,x2) : Math.Max(x3,n)),0),0);
 
         // Node kind 4 takes the two operand wires in this order.
-        mod_node(4,out_,mod_wire(w1),mod_wire(w2));
+        mod_node(Node.MUL,out_,mod_wire(w1),mod_wire(w2));
       }
     }
 
@@ -95,7 +95,7 @@ namespace BELVIFEN
                         x1 : Math.Max(n1,0)),0);
 
         // The same wire feeds both operands of the multiply node.
-        mod_node(4,out_,mod_wire(w1),mod_wire(w1));
+        mod_node(Node.MUL,out_,mod_wire(w1),mod_wire(w1));
       }
     }
 

@@ -692,7 +692,7 @@ public partial class Module {
 			     0);
 	    // Kind 8 is used here as a two-way select, with the count bit choosing between the shifted
 	    // and the unshifted previous stage, in the same order as mpx in the one-bit shl.
-	    mod_node(8, curWire,
+	    mod_node(Node.MPX, curWire,
 		     mod_wire(a_cnt, 1 - a_cnt.width + i, -i),
 		     mod_wire(preWire, (int)mask),
 		     mod_wire(preWire));
@@ -720,7 +720,7 @@ public partial class Module {
 			     ((preWire.minimum < Uty.ex_val(preWire.minimum, (int)mask, this)) ? preWire.minimum : Uty.ex_val(preWire.minimum, (int)mask, this)),
 			     ((preWire.maximum > Uty.ex_val(preWire.maximum, (int)mask, this)) ? preWire.maximum : Uty.ex_val(preWire.maximum, (int)mask, this)),
 			     0);
-	    mod_node(8, curWire,
+	    mod_node(Node.MPX, curWire,
 		     mod_wire(a_cnt, 1 - a_cnt.width + i, -i),
 		     mod_wire(preWire, (int)mask),
 		     mod_wire(preWire));

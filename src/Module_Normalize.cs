@@ -595,7 +595,7 @@ namespace BELVIFEN
       out_ = new_wire(name);
       modw = mod_wire(in1);
       modw.ex_right(1);
-      mod_node(1,out_,modw);
+      mod_node(Node.LET,out_,modw);
       out_.minimum = (in1.minimum * 2);
       out_.maximum = (in1.maximum * 2);
       out_.bias = (in1.bias * 2);
@@ -611,7 +611,7 @@ namespace BELVIFEN
       out_ = new_wire(name);
       modw = mod_wire(in1);
       modw.ex_right(1);
-      mod_node(1,out_,modw);
+      mod_node(Node.LET,out_,modw);
       out_.minimum = (in1.minimum * 2);
       out_.maximum = (in1.maximum * 2);
       out_.bias = (in1.bias * 2);
@@ -628,7 +628,7 @@ namespace BELVIFEN
 
       modw = mod_wire(in1);
       modw.ex_right(1);
-      mod_node(1,out_,modw);
+      mod_node(Node.LET,out_,modw);
       out_.minimum = (in1.minimum * 2);
       out_.maximum = (in1.maximum * 2);
       out_.bias = (in1.bias * 2);
@@ -640,7 +640,7 @@ namespace BELVIFEN
 
       modw = mod_wire(in1);
       modw.ex_right(1);
-      mod_node(1,out_,modw);
+      mod_node(Node.LET,out_,modw);
       out_.minimum = (in1.minimum * 2);
       out_.maximum = (in1.maximum * 2);
       out_.bias = (in1.bias * 2);

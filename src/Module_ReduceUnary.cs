@@ -667,7 +667,7 @@ namespace BELVIFEN {
 				wire.unsig = new_wire("u_" + wire.name, wire.certain, 0L, wire.maximum - wire.minimum, wire.bias + wire.minimum);
 				wire.unsig.base_wire = wire.base_wire;
 				if (wire.width != 0)
-					mod_node(3, wire.unsig, mod_wire(wire), mod_wire(wire.minimum));
+					mod_node(Node.SUB, wire.unsig, mod_wire(wire), mod_wire(wire.minimum));
 				o = wire.unsig;
 			}
 			return o;
@@ -683,7 +683,7 @@ namespace BELVIFEN {
 			}
 			else if (wire == null) {
 				@out.set_prop(true, adj, adj, 0);
-				mod_node(1, @out, mod_wire(adj, true));
+				mod_node(Node.LET, @out, mod_wire(adj, true));
 				@out.set_prop(true, adj, adj, 0);
 			}
 			else {
@@ -692,16 +692,16 @@ namespace BELVIFEN {
 					@out.set_prop(wire.certain, 0L, 0L, 0L);
 				}
 				else if (wire.width == 0) {
-					mod_node(1, @out, mod_wire(b));
+					mod_node(Node.LET, @out, mod_wire(b));
 					@out.set_prop(wire.certain, b, b, 0L);
 				}
 				else if (b == 0) {
-					mod_node(1, @out, mod_wire(wire));
+					mod_node(Node.LET, @out, mod_wire(wire));
 					@out.set_prop(wire.certain, wire.minimum, wire.maximum, 0L);
 					@out.base_wire = wire.base_wire;
 				}
 				else {
-					mod_node(2, @out, mod_wire(wire), mod_wire(b, wire.certain), "simple 4");
+					mod_node(Node.ADD, @out, mod_wire(wire), mod_wire(b, wire.certain), "simple 4");
 					@out.set_prop(wire.certain, wire.s_min + adj, wire.s_max + adj, 0L);
 					@out.base_wire = wire.base_wire;
 				}
@@ -717,7 +717,7 @@ namespace BELVIFEN {
 				w = new_wire(name);
 				if (wire == null) {
 					w.set_prop(true, adj, adj, 0);
-					mod_node(1, w, mod_wire(adj, true));
+					mod_node(Node.LET, w, mod_wire(adj, true));
 					w.set_prop(true, adj, adj, 0);
 				}
 				else {
@@ -728,18 +728,18 @@ namespace BELVIFEN {
 					}
 					else if (wire.width == 0) {
 						w.set_prop(wire.certain, b, b, 0L);
-						mod_node(1, w, mod_wire(b));
+						mod_node(Node.LET, w, mod_wire(b));
 						w.set_prop(wire.certain, b, b, 0L);
 					}
 					else if (b == 0) {
 						w.set_prop(wire.certain, wire.minimum, wire.maximum, 0L);
-						mod_node(1, w, mod_wire(wire));
+						mod_node(Node.LET, w, mod_wire(wire));
 						w.set_prop(wire.certain, wire.minimum, wire.maximum, 0L);
 						w.base_wire = wire.base_wire;
 					}
 					else {
 						w.set_prop(wire.certain, wire.s_min + adj, wire.s_max + adj, 0L);
-						mod_node(2, w, mod_wire(wire), mod_wire(b, wire.certain), "simple 3");
+						mod_node(Node.ADD, w, mod_wire(wire), mod_wire(b, wire.certain), "simple 3");
 						w.set_prop(wire.certain, wire.s_min + adj, wire.s_max + adj, 0L);
 						w.base_wire = wire.base_wire;
 					}
@@ -774,7 +774,7 @@ namespace BELVIFEN {
 			else {
 				if (wire.bias == 0) {
 					@out.set_prop(wire.certain, wire.minimum, wire.maximum, 0L);
-					mod_node(1, @out, mod_wire(wire));
+					mod_node(Node.LET, @out, mod_wire(wire));
 					@out.base_wire = wire.base_wire;
 				}
 				else {
@@ -784,16 +784,16 @@ namespace BELVIFEN {
 						if (wire.width != 0) {
 							wire.simple.set_prop(wire.certain,
 							wire.minimum + wire.bias, wire.maximum + wire.bias, 0L);
-							mod_node(2, wire.simple, mod_wire(wire), mod_wire(wire.bias, wire.certain));
+							mod_node(Node.ADD, wire.simple, mod_wire(wire), mod_wire(wire.bias, wire.certain));
 						}
 						else {
 							wire.simple.set_prop(wire.certain, wire.bias, wire.bias, 0L);
-							mod_node(1, wire.simple, mod_wire(wire.bias, wire.certain));
+							mod_node(Node.LET, wire.simple, mod_wire(wire.bias, wire.certain));
 						}
 					}
 					@out.set_prop(wire.simple.certain,
 					wire.simple.minimum, wire.simple.maximum, 0L);
-					mod_node(1, @out, mod_wire(wire.simple));
+					mod_node(Node.LET, @out, mod_wire(wire.simple));
 					@out.base_wire = wire.base_wire;
 				}
 			}
@@ -833,12 +833,12 @@ namespace BELVIFEN {
 				if (wire.width != 0) {
 					wire.simple.set_prop(wire.certain,
 					wire.minimum + wire.bias, wire.maximum + wire.bias, 0L);
-					mod_node(2, wire.simple, mod_wire(wire), mod_wire(wire.bias, wire.certain));
+					mod_node(Node.ADD, wire.simple, mod_wire(wire), mod_wire(wire.bias, wire.certain));
 					o = wire.simple;
 				}
 				else {
 					wire.simple.set_prop(wire.certain, wire.bias, wire.bias, 0L);
-					mod_node(1, wire.simple, mod_wire(wire.bias, wire.certain));
+					mod_node(Node.LET, wire.simple, mod_wire(wire.bias, wire.certain));
 					o = wire.simple;
 				}
 			}
@@ -885,7 +885,7 @@ namespace BELVIFEN {
 				m = mod_wire(simple(wire));
 				m.lc_chk(_list, "abs");
 				m.invert_neg();
-				mod_node(8, wire.abs, simple(wire).msb(), m, mod_wire(simple(wire)));
+				mod_node(Node.MPX, wire.abs, simple(wire).msb(), m, mod_wire(simple(wire)));
 				o = wire.abs;
 			}
 			return o;
