@@ -953,15 +953,13 @@ namespace BELVIFEN
 			Link in1_link = null;
 			Link in2_link = null;
 			Link out_link = null; ;
-			Link link3, link4, link5;
+			Link link3;
 			int exp_max, link_shift, link_shift2, coder_ln;
 			long exp_value, mant_value, certain_expsize_bias, expsize1, expsize2;
 			work_module = null;
 			link1 = null;
 			link2 = null;
 			link3 = null;
-			link4 = null;
-			link5 = null;
 
 			if(!io_check(top_func, 2, 1, list, eiviron, coder_errors))
 			{
@@ -1592,7 +1590,7 @@ namespace BELVIFEN
 			Link in1_link = null;
 			Link in2_link = null;
 			Link out_link = null; ;
-			Link link3, link4, link5;
+			Link link3;
 			Wire of_wire, nan_wire, of1_wire, of2_wire, nan1_tmp, nan2_tmp, uf_tmp, nan_tmp, of_tmp, uf_tmp2, zero_flag, nan_flag;
 			OrNodes nan_uf, nan_of, nan_uf3;
 			int exp_max, coder_ln;
@@ -1600,8 +1598,6 @@ namespace BELVIFEN
 			link1 = null;
 			link2 = null;
 			link3 = null;
-			link4 = null;
-			link5 = null;
 
 			if(!io_check(top_func, 2, 1, list, eiviron, coder_errors))
 			{
@@ -3406,13 +3402,11 @@ namespace BELVIFEN
 				}
 				exp_tmp2 = absres;
 				exp_bit = (int)(tmp);
-				bool b_case;
 				// Working widths are fixed only when the base is uncertain, when the exponent has
 				// fractional bits (exp_bit < 0), or when the exponent is signed. Otherwise -1 is
 				// passed and the multipliers size themselves.
 				if(in_link.certain==false || exp_bit<0 || signal!=null)
 				{
-					b_case = true;
 					if(in_link.certain)
 					{
 						pow_exp_size = in_link.guaranteed_bits;
@@ -3426,7 +3420,6 @@ namespace BELVIFEN
 				}
 				else
 				{
-					b_case = false;
 					pow_int1_size = -1;
 					pow_work_size = -1;
 				}
@@ -3885,10 +3878,8 @@ namespace BELVIFEN
 				}
 				exp_tmp2 = absres;
 				exp_bit = (int)(tmp);
-				bool b_case;
 				if(in_link.certain==false || exp_bit<0 || signal!=null)
 				{
-					b_case = true;
 					if(in_link.certain)
 					{
 						pow_exp_size = in_link.guaranteed_bits;
@@ -3902,7 +3893,6 @@ namespace BELVIFEN
 				}
 				else
 				{
-					b_case = false;
 					pow_int1_size = -1;
 					pow_work_size = -1;
 				}

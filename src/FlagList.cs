@@ -191,10 +191,9 @@ namespace BELVIFEN
             List<Wire> wires;
             w = null;
             wires = null;
-            Wire w1, w2, w3;
+            Wire w1, w2;
             w1 = null;
             w2 = null;
-            w3 = null;
             if      (_flags.Count == 0) {
                 _last = null;
                 return null;

@@ -497,9 +497,6 @@ namespace BELVIFEN
 
         public void disp_root_terms(Proc entry)
         {
-
-            Var var = null;
-            Term term = null;
         }
 
         public void compile1()
@@ -566,14 +563,11 @@ namespace BELVIFEN
         public string set_external_inlinks(Func top_func, CompileCommons compile_commons, Module module)
         {
             int i, ex_count;
-            string ret_str = "";
             bool found;
             Link ex_link, ex_link2;
             // External links are numbered from 1 with one counter shared by inputs and outputs.
             // Two matched inputs become ext1 and ext2, and the first output becomes ext3.
             ex_count = 1;
-
-            ret_str = "";
 
             foreach (Port port1 in top_func.inports)
             {

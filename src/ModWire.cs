@@ -783,13 +783,6 @@ namespace BELVIFEN
 
 		public string fstr( int width, bool sd, bool neg2, IndentedList list )
 		{
-			string str = null, left_str = null, right_str = null, body_str = null, unit_str = null;
-			
-			unit_str = "d";
-			left_str = "";
-			right_str = "";
-			body_str = "";
-
 			return vlog_str( width, sd, neg2, list );
 		}
 		/* end of method */
@@ -802,7 +795,7 @@ namespace BELVIFEN
 
 		public long eval_red( long val, int width, int ope, IndentedList list )
 		{
-			int op1, op2;
+			int op1;
 			int[] array = null;
 			int i, ope2;
 			ulong uval;

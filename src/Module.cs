@@ -750,7 +750,6 @@ namespace BELVIFEN
 		/// </summary>
 		public void fp_add(FPWire left, FPWire right1, FPWire right2, bool gem)
 		{
-			int certainFlag;
 			if (right1.wire != null && right2.wire != null)
 			{
 				int minFp;
@@ -783,14 +782,6 @@ namespace BELVIFEN
 				left.fp = right1.fp;
 				if (gem)
 				{
-					if (right1.certain && right2.certain)
-					{
-						certainFlag = 1;
-					}
-					else
-					{
-						certainFlag = 0;
-					}
 					this.add(left.wire, this.mod_wire(right1.wire, right1.fp - left.fp), this.mod_wire(right2.value, right2.certain));
 				}
 			}
@@ -814,7 +805,6 @@ namespace BELVIFEN
 			FPWire alignedRight2;
 			FPWire alignedRight1 = null;
 			alignedRight2 = null;
-			int certainFlag;
 			int minFp;
 			ModWire modRight2;
 			ModWire modRight1 = null;
@@ -846,14 +836,6 @@ namespace BELVIFEN
 			else if (right1.wire != null && right2.wire == null)
 			{
 				left.fp = right1.fp;
-				if (right1.certain && right2.certain)
-				{
-					certainFlag = 1;
-				}
-				else
-				{
-					certainFlag = 0;
-				}
 				this.add(left.wire, this.mod_wire(right1.wire, right1.fp - left.fp), this.mod_wire(right2.value, right2.certain));
 			}
 			else if (right1.wire == null && right2.wire == null)

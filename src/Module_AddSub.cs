@@ -342,8 +342,8 @@ namespace BELVIFEN
 		{
 			Link Out = null;
 			OrNodes ors;
-			Wire sft, xft, adj1, adj2, diff1, diff2, diff;
-			Wire wa = null, wb = null, wc = null, diff3 = null, wd = null, we = null, wf = null, wg = null, wh = null, wi = null, wj = null, wor = null, wk = null, wl = null, wm = null, wn = null, wo = null;
+			Wire adj1, adj2, diff1, diff2, diff;
+			Wire wa = null, wb = null, wc = null, diff3 = null, wd = null, we = null, wf = null, wg = null, wh = null, wi = null, wj = null, wk = null, wl = null, wm = null, wn = null;
 
 			Out = new Link(name, this);
 			// With equal exponents the mantissas are added directly. The exponent is copied unless
@@ -557,8 +557,8 @@ namespace BELVIFEN
 		public void sub(Link @out, Link in1, Link in2)
 		{
 			OrNodes ors;
-			Wire sft, xft, adj1, adj2, diff1, diff2, diff;
-			Wire wa = null, wb = null, wc = null, wd = null, we = null, wf = null, wg = null, wh = null, wi = null, wj = null, wk = null, wl = null, wm = null, wn = null, wo = null, wp = null;
+			Wire adj1, adj2, diff1, diff2;
+			Wire wa = null, wb = null, wc = null, wd = null, we = null, wf = null, wg = null, wh = null, wi = null, wj = null, wk = null, wl = null, wn = null, wo = null;
 
 			// This follows add, with the mantissas subtracted. Each mantissa passes through
 			// simple() before it is shifted.

@@ -168,7 +168,6 @@ namespace BELVIFEN
       bool f;
       Parts tp = null;
       List<PartsBox> lpb = null;
-      PartsBox pb = null;
       List<FPWire> lfpw = null;
 
       if (out_ == null)

@@ -217,8 +217,6 @@ namespace BELVIFEN
         /// </summary>
         public bool rec_check(List<string> alloc_names, IndentedList list, Errors compile_errors)
         {
-            bool ret;
-            AllocProc alloc_proc = null;
 
             if (this == null)
                 return false;
@@ -247,7 +245,6 @@ namespace BELVIFEN
         {
             string targ = null;
             string op_share;
-            Term term = null;
 
             if (terms.dangling == null)
                 op_share = "none";
@@ -292,15 +289,11 @@ namespace BELVIFEN
         public string disp(int level)
         {
             string targ = null;
-            AllocProc alloc_proc = null;
-            Proc func;
-            Var var, invar, outvar;
             Var in0 = null;
             Var out0;
             AllocProc pco = null;
             Var invar0;
             Var outvar0 = null;
-            Var var0;
             Proc func0 = null;
 
             in0 = null;
@@ -308,7 +301,6 @@ namespace BELVIFEN
             pco = null;
             invar0 = null;
             outvar0 = null;
-            var0 = null;
             func0 = null;
 
             targ = string.Format("{0}func({1}): level({2})\r\n{0}", Uty.space_str(level), name, this.level);
@@ -356,12 +348,8 @@ namespace BELVIFEN
         /// </summary>
         public void make_ioports()
         {
-            Var var1, v, c;
             List<Var> difs = null;
             List<Var> outs = null;
-
-            v = null;
-            c = null;
 
             difs = new List<Var>();
             outs = new List<Var>();
@@ -674,20 +662,13 @@ namespace BELVIFEN
             AllocProc alloc_proc = null;
             Var invar = null;
             Var invar0 = null;
-            AllocProc pco0 = null;
-            Var invar00 = null;
-            Var outvar0 = null;
             int outcnt0;
             int incnt0;
-            IntStr pc = null;
             Var outvar = null;
 
-            pco0 = null;
             invar = null;
             invar0 = null;
-            invar00 = null;
             outvar = null;
-            outvar0 = null;
 
             if (@out == null)
             {
@@ -790,7 +771,6 @@ namespace BELVIFEN
         /// </summary>
         public void simplify(List<OpeVar> ope_vars, string str)
         {
-            Var var = null;
             OpeVar o;
             if (ope_vars == null)
             {
@@ -820,7 +800,6 @@ namespace BELVIFEN
             OpeVar var = null;
             List<OpeVar> consts = null;  //定数
             List<OpeVar> names = null;  //ラベル
-            int searched_index;
             List<OpeVar> op_vars2 = null;
             Var ret;
 
@@ -1086,13 +1065,11 @@ namespace BELVIFEN
         /// </summary>
         public Var alloc_mul(Var @out, List<Var> vars, Proc func, int ln)
         {
-            Var var0;
             Var var = null;
             Var ret;
             List<Var> consts = null;
             List<Var> names = null;
             List<Var> vars2 = null;
-            var0 = null;
 
             consts = new List<Var>();
             names = new List<Var>();
@@ -1470,12 +1447,8 @@ namespace BELVIFEN
             int j;
             AllocProc alloc_proc;
             AllocProc alloc_proc0;
-            Var in0;
             AllocProc pac = null;
-            Var outvar;
-            in0 = null;
             pac = null;
-            outvar = null;
             alloc_proc0 = null;
             alloc_proc = null;
 

@@ -154,12 +154,10 @@ public class TokenClass {
         int width;
         long ret;
         string str = null;
-        string token = null;
         bool sd;
 
         ope = null;
         str = "";
-        token = "";
         for (ii = _cur_idx; ii < _tokens.Count; ii ++) {
             if (_tokens[ii] == "m}") {
                 break;
@@ -192,19 +190,17 @@ public class TokenClass {
     public long eval_atom(string token, IndentedList list, System.IO.StreamWriter file) {
         long ret;
         string width_str, word;
-        System.Text.RegularExpressions.Regex regex_c, regex_s, regex_a;
+        System.Text.RegularExpressions.Regex regex_s, regex_a;
         long cst;
         long constw, sgnc;
         ModWire wire;
         System.Text.RegularExpressions.Regex regex_cw, regex_sw;
-        System.Text.RegularExpressions.Regex regex_str = null;
         width_str = null;
         word = null;
         regex_s = null;
         regex_cw = null;
         regex_a = null;
         regex_sw = null;
-        regex_c = null;
         string digits = null;
         wire = null;
 
@@ -260,7 +256,7 @@ public class TokenClass {
     }
     public long eval_mod_wire(ModWire mod_wire, IndentedList list, System.IO.StreamWriter file) {
         bool not, minus;
-        long ret, x, y;
+        long ret, x;
         long width_min, width_max;
         not = false; // ModWire.eval applies its own not and neg
         minus = (mod_wire != null && mod_wire.neg) ? true: false;

@@ -53,7 +53,6 @@ namespace BELVIFEN
             // Sign, digits, an optional fraction, and an optional exponent marked e, E, d, D, b or
             // B are accepted, with an optional trailing e or E.
             Regex IsConst = new Regex(@"^[\-\+]?[0-9]+(\.[0-9]*)?([eEdDbB][\+\-]?[0-9]+)?[eE]?$");
-            string IsConstReplaceSub = "$1";
             Regex IsName = new Regex(@"^[a-zA-Z_][a-zA-Z0-9_]*$");
             // The pattern is anchored at both ends, so only constants whose digits are all zeros
             // are flagged as zero.
@@ -107,7 +106,6 @@ namespace BELVIFEN
         {
             // Same classification as the IntStr constructor, with the name passed in directly.
             Regex IsConst = new Regex(@"^[\-\+]?[0-9]+(\.[0-9]*)?([eEdDbB][\+\-]?[0-9]+)?[eE]?$");
-            string IsConstReplaceSub = "$1";
             Regex IsName = new Regex(@"^[a-zA-Z_][a-zA-Z0-9_]*$");
             Regex IsZeroConst = new Regex(@"^0+(\.0*)?([eEdDbB][\+\-]?[0-9]+)?[eE]?$");
 
@@ -159,7 +157,6 @@ namespace BELVIFEN
         {
             // Same classification as the other constructors, but the owning proc is also stored.
             Regex IsConst = new Regex(@"^[\-\+]?[0-9]+(\.[0-9]*)?([eEdDbB][\+\-]?[0-9]+)?[eE]?$");
-            string IsConstReplaceSub = "$1";
             Regex IsName = new Regex(@"^[a-zA-Z_][a-zA-Z0-9_]*$");
             Regex IsZeroConst = new Regex(@"^0+(\.0*)?([eEdDbB][\+\-]?[0-9]+)?[eE]?$");
 
