@@ -352,10 +352,7 @@ namespace BELVIFEN
                 temp_i3 = in2l.man.ewidth;
                 if (in1l.certain == false && in2l.certain == false)
                 {
-                    if (temp_i2 < temp_i3)
-                        temp_i2 = temp_i2;
-                    else
-                        temp_i2 = temp_i3;
+                    temp_i2 = Math.Min(temp_i2, temp_i3);
                     temp_i1 = temp_i2 + 1;
                 }
                 else if (in1l.certain == false)
@@ -465,10 +462,7 @@ namespace BELVIFEN
                 temp_i4 = in2l.man.ewidth;
                 if (in1l.certain == false && in2l.certain == false)
                 {
-                    if (temp_i3 < temp_i4)
-                        temp_i3 = temp_i3;
-                    else
-                        temp_i3 = temp_i4;
+                    temp_i3 = Math.Min(temp_i3, temp_i4);
                     temp_i2 = temp_i3 + 1;
                 }
                 else if (in1l.certain == false)
@@ -746,10 +740,7 @@ namespace BELVIFEN
                 temp_i3 = in2l.man.ewidth;
                 if (in1l.certain == false && in2l.certain == false)
                 {
-                    if (temp_i2 < temp_i3)
-                        temp_i2 = temp_i2;
-                    else
-                        temp_i2 = temp_i3;
+                    temp_i2 = Math.Min(temp_i2, temp_i3);
                     temp_i1 = temp_i2 + 1;
                 }
                 else if (in1l.certain == false)
@@ -1023,10 +1014,7 @@ namespace BELVIFEN
                 temp_i3 = temp_i2;
                 if (out_width > 0)
                 {
-                    if (temp_i3 < out_width)
-                        temp_i3 = temp_i3;
-                    else
-                        temp_i3 = out_width;
+                    temp_i3 = Math.Min(temp_i3, out_width);
                 }
 
                 if (_eiviron.trans_max)

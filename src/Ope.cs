@@ -60,7 +60,6 @@ namespace BELVIFEN {
 			// An unknown operator asserts in debug builds and otherwise gets level 13 with inv and
 			// sel left at defaults.
 			Debug.Assert(false);
-			this.str = str;
 			this.level = 13;
 		}
 		public Ope(string str) {
@@ -91,7 +90,6 @@ namespace BELVIFEN {
 				}
 			}
 			Debug.Assert(false);
-			this.str = str;
 			this.level = 13;
 		}
 		public Ope(string str, Proc proc) {
