@@ -37,9 +37,10 @@ Partial Public Class frmPrincipal
                     End While
                 Catch ex As Exception
                     ChamaMetodo("Erro primeiro bloco: " & Err.Description)
+                    quantBytesRec = 0
                 End Try
                 If quantBytesRec = 0 Or Not client.Connected Then
-                    ' Conexão fechada (pela catraca ou pela janela): mostra tolConectarCatraca e para
+                    ' Conexão fechada (pela catraca ou pela janela) ou erro ao receber: mostra tolConectarCatraca e para
                     ' de esperar.
                     Conectado = False
                     client.Close()
@@ -111,6 +112,7 @@ Partial Public Class frmPrincipal
                             Dim contador As Integer = 0
                             Dim DigitalTemp As String = ""
                             Dim indiceDigital As Integer = 0
+                            Dim falhaGravacaoDigital As Boolean = False
                             TotalPacotesString = strRec.IndexOfAny("}") ' descobre posição do primeiro } que vem logo depois da quantidade de pacotes
                             indice = strRec.IndexOf("}", TotalPacotesString + 1) ' descobre o indice do segundo } 
                             TotalPacotes = strRec.Substring(TotalPacotesString + 1, (indice - TotalPacotesString - 1)) ' coloca e quantidade de pacotes inteiro na variavel TotalPacotes
@@ -134,6 +136,7 @@ Partial Public Class frmPrincipal
                                     reg.Connection.Close()
                                     indiceDigital += 1
                                 Catch ex As Exception
+                                    falhaGravacaoDigital = True
                                     MsgBox(Err.Description)
                                 Finally
                                     cnx.Close()
@@ -143,7 +146,9 @@ Partial Public Class frmPrincipal
 
                             End If
                             ' FIM
-                            Executa_Comando("delete mov_funcao_sf where id_catraca = " & My.Settings.ID_Catraca.ToString, "")
+                            If Not falhaGravacaoDigital Then
+                                Executa_Comando("delete mov_funcao_sf where id_catraca = " & My.Settings.ID_Catraca.ToString, "")
+                            End If
                             ExecutandoTarefaParalela = False
                         ElseIf strRec.LastIndexOf("01+ED+012") <> -1 Then
                         Else
@@ -191,7 +196,7 @@ Partial Public Class frmPrincipal
                                 End Try
                                 Try
                                     If cfg.Mostrar_Codigo Then
-                                        ChamaMetodo(Convert.ToDouble(vetor(1)).ToString & " - " & cfg.Nome_Cli)
+                                        ChamaMetodo(cfg.Cod_Cli.ToString & " - " & cfg.Nome_Cli)
                                     Else
                                         ChamaMetodo(cfg.Nome_Cli)
                                     End If
@@ -596,7 +601,7 @@ Partial Public Class frmPrincipal
                                                             If Continuar Then
 
                                                                 Dim CmdHorasPermitidas As New SqlCommand("select hora_i, hora_F from cad_clientes_controle_acesso " & "where cod_cli = @cod_cli and dia = @dia", olconeq)
-                                                                CmdHorasPermitidas.Parameters.AddWithValue("@cod_cli", vetor(1).ToString)
+                                                                CmdHorasPermitidas.Parameters.AddWithValue("@cod_cli", cfg.Cod_Cli.ToString)
                                                                 CmdHorasPermitidas.Parameters.AddWithValue("@dia", DateAndTime.Weekday(Now.Date(), FirstDayOfWeek.Sunday))
                                                                 CmdHorasPermitidas.Connection.Open()
                                                                 Dim drHoras As SqlDataReader
@@ -689,6 +694,7 @@ Partial Public Class frmPrincipal
 
                                                             End If
                                                         Catch ex As Exception
+                                                            olconeq.Close()
                                                             ChamaMetodo("Erro ao verificar horario permitido: " & Err.Description)
                                                         End Try
                                                     End If
