@@ -40,7 +40,8 @@ Partial Public Class frmPrincipal
 
     ''' <summary>
     ''' Size and position are saved before the exit question, so they are stored even when the close
-    ''' is then cancelled. Any exception is swallowed and the close goes ahead.
+    ''' is then cancelled. A failure while saving is shown and the exit question still follows. Any
+    ''' other exception is swallowed and the close goes ahead.
     ''' </summary>
     Private Sub frmPrincipal_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Try
@@ -48,14 +49,18 @@ Partial Public Class frmPrincipal
             Dim Mens As String
 
 
-            SQL = "select id_catraca from cad_formularios_tamanho where id_catraca = " & My.Settings.ID_Catraca
-            ' An empty result means there is no row yet for this turnstile, so it is inserted once
-            ' and updated after that.
-            If Retorna_Consulta(SQL, "") = "" Then
-                Executa_Comando("insert into cad_formularios_tamanho (id_catraca, altura, largura, posicao_x, posicao_y) values (" & My.Settings.ID_Catraca.ToString & ", " & Retorna_ValorSemVirgula(Me.Height) & ", " & Retorna_ValorSemVirgula(Me.Width) & ", " & Retorna_ValorSemVirgula(Me.Top) & ", " & Retorna_ValorSemVirgula(Me.Left) & ")", "")
-            Else
-                Executa_Comando("update cad_formularios_tamanho set posicao_x = " & Retorna_ValorSemVirgula(Me.Top) & ", posicao_y = " & Retorna_ValorSemVirgula(Me.Left) & ",  altura = " & Retorna_ValorSemVirgula(Me.Height) & ", largura =" & Retorna_ValorSemVirgula(Me.Width) & " where id_catraca = " & My.Settings.ID_Catraca.ToString, "")
-            End If
+            Try
+                SQL = "select id_catraca from cad_formularios_tamanho where id_catraca = " & My.Settings.ID_Catraca
+                ' An empty result means there is no row yet for this turnstile, so it is inserted once
+                ' and updated after that.
+                If Retorna_Consulta(SQL, "") = "" Then
+                    Executa_Comando("insert into cad_formularios_tamanho (id_catraca, altura, largura, posicao_x, posicao_y) values (" & My.Settings.ID_Catraca.ToString & ", " & Retorna_ValorSemVirgula(Me.Height) & ", " & Retorna_ValorSemVirgula(Me.Width) & ", " & Retorna_ValorSemVirgula(Me.Top) & ", " & Retorna_ValorSemVirgula(Me.Left) & ")", "")
+                Else
+                    Executa_Comando("update cad_formularios_tamanho set posicao_x = " & Retorna_ValorSemVirgula(Me.Top) & ", posicao_y = " & Retorna_ValorSemVirgula(Me.Left) & ",  altura = " & Retorna_ValorSemVirgula(Me.Height) & ", largura =" & Retorna_ValorSemVirgula(Me.Width) & " where id_catraca = " & My.Settings.ID_Catraca.ToString, "")
+                End If
+            Catch ex As Exception
+                MsgBox(Err.Description)
+            End Try
 
             ' When no question is wanted, the form closes without the prompt and without stopping
             ' the other processes.
