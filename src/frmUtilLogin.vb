@@ -62,7 +62,7 @@ Public Class frmUtilLogin
                 Exit Sub
             End If
             senha = Retorna_Consulta("select senha from cad_funcionario where cod_fun = " & Retorna_ValorCombo(cmbUsuario), "")
-            If txtSenha.Text.Trim.ToUpper = senha.Trim.ToUpper Then
+            If txtSenha.Text = senha.TrimEnd Then
                 cfg.SenhaDigitadaCorretamente = "1"
                 Me.Close()
             Else
