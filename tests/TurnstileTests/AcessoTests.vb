@@ -92,4 +92,19 @@ Public Class AcessoTests
         Next
         Assert.Empty(Mensagens)
     End Sub
+
+    <Fact>
+    Public Sub Horario_Ilegivel_Nao_Trava_O_Seguinte_E_Cartao_Usa_O_Horario_Do_Aluno()
+        ' RUI's hours can't be read; then DORA, by her card, is in her own time window.
+        Dim dia As Integer = Now.DayOfWeek + 1
+        Executa_Comando("insert into cad_clientes (cod_cli, nome, restricao_por_horario) values (8, 'RUI', 1)", "")
+        Executa_Comando("insert into mov_recebimento (cod_cli, de, ate) values (8, '" & Format(Now.AddDays(-1), "dd/MM/yyyy") & "', '" & Format(Now.AddDays(30), "dd/MM/yyyy") & "')", "")
+        Executa_Comando("insert into cad_clientes_controle_acesso (cod_cli, dia, hora_i, hora_f) values (8, " & dia & ", '8h', '9h')", "")
+        Executa_Comando("update cad_clientes set cod_cartao = 6006 where cod_cli = 6", "")
+        Apresenta("8")
+        Espera(Function() Mensagem().Contains("Erro ao verificar horario permitido"))
+        cfg.Utiliza_Cartao = True
+        Apresenta("6006")
+        Assert.Equal("11+REON+00+1]10]PAGO ATE " & Format(Now.AddDays(30), "dd/MM") & "]", Quadro(Catraca))
+    End Sub
 End Class

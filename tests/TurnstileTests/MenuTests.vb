@@ -79,6 +79,10 @@ Public Class MenuTests
         Assert.Contains("Senha digitada incorretamente", Mensagens)
         Assert.Equal("0", cfg.SenhaDigitadaCorretamente)
         Assert.False(liberar.Enabled)
+        ' Spaces are part of the password.
+        senha = " 123"
+        Item(Of ToolStripMenuItem)("mnuLogin").PerformClick()
+        Assert.False(liberar.Enabled)
 
         senha = "123"
         Item(Of ToolStripMenuItem)("mnuLogin").PerformClick()
