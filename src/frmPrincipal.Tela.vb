@@ -113,7 +113,7 @@ Partial Public Class frmPrincipal
                         Catch ex As Exception
                             ChamaMetodo("Erro ao chamar pega_dados_cliente: " & Err.Description)
                         End Try
-                        ImpressaoTreino(CInt(cfg.Cod_Cli))
+                        ImpressaoTreino(cfg.Cod_Cli)
                         Exit Sub
                     Else
                         Try
@@ -126,12 +126,12 @@ Partial Public Class frmPrincipal
                                             If cfg.Utilizar_Impressora_Termica Then
                                                 If cfg.Imprimir_Treino Then
                                                     If cfg.Imprimir_A_Vontade Then
-                                                        ImpressaoTreino(CInt(cfg.Cod_Cli))
+                                                        ImpressaoTreino(cfg.Cod_Cli)
                                                     Else
                                                         cfg.VarPublica1 = Retorna_Consulta("select count(*) from mov_frequencia where cod_cli = " & cfg.Cod_Cli.ToString & " and data='" & Format(Date.Now, "dd/MM/yyyy") & "'", "")
                                                         If Valida_Numero(cfg.VarPublica1) Then
                                                             If Convert.ToInt32(cfg.VarPublica1) = 1 Then
-                                                                ImpressaoTreino(CInt(cfg.Cod_Cli))
+                                                                ImpressaoTreino(cfg.Cod_Cli)
                                                             End If
                                                         End If
                                                     End If
