@@ -150,7 +150,7 @@ namespace BELVIFEN
 				return false;
 			}
 			int coder_ln = top_func.ln;
-			if (!top_func.inports[0].link.specified)
+			if (top_func.inports[0].link == null || !top_func.inports[0].link.specified)
 			{
 				return false;
 			}
@@ -797,7 +797,7 @@ namespace BELVIFEN
 			work_module = new Module("_add", module, list, eiviron, coder_errors, coder_ln);
 			link2 = work_module.make_inlink("in1", in1_link);
 			link3 = work_module.make_inlink("in2", in2_link);
-			link1 = new Link("out", module);
+			link1 = new Link("out", work_module);
 			work_module.add_in_module(link1, link2, link3);
 			work_module.set_outlink(out_link, link1, list);
 			work_module.finish();
@@ -1529,7 +1529,7 @@ namespace BELVIFEN
 			nan_uf = new OrNodes();
 			nan_uf.Add(work_link1.uf);
 			nan_uf.Add(work_link1.nan);
-			neg1_wire = new Wire("neg1", top_module);
+			neg1_wire = new Wire("neg1", work_module);
 			// The mantissa sign joins the error set, so a negative argument is reported the same
 			// way as an incoming uf or NaN.
 			work_module.let(neg1_wire, work_module.mod_sgn(work_link1.man));
@@ -2022,7 +2022,7 @@ namespace BELVIFEN
 			if(com2_link.exp!=null||com3_link.exp!=null)
 			{
 				out_link.exp = new Wire(out_link.name+"_exp", work_module);
-				top_module.mpx(out_link.exp, work_module.mod_true(work_module.is_true(com1_link)), work_module.mod_wire(com2_link.exp), work_module.mod_wire(com3_link.exp));
+				work_module.mpx(out_link.exp, work_module.mod_true(work_module.is_true(com1_link)), work_module.mod_wire(com2_link.exp), work_module.mod_wire(com3_link.exp));
 			}
 			// In NaN-wire mode a NaN condition sets _nan. In flag mode it sets both _of and _uf,
 			// which is the flag encoding of NaN.
@@ -2077,6 +2077,7 @@ namespace BELVIFEN
 				}
 			}
 			work_module.set_outlink(out3_link, out_link, list);
+			work_module.finish();
 			out3_link.specified = true;
 			top_func.done = true;
 			return true;
@@ -2702,7 +2703,7 @@ namespace BELVIFEN
 				}
 				if((in_link.of == null || in_link.of.width==0 && in_link.of.bias==0) && in_link.uf!=null&&(in_link.uf.width!=0 || in_link.uf.bias!=0))
 				{
-					module.set_min_if(out_link, null, in_link.of, in_link);
+					module.set_min_if(out_link, null, in_link.uf, in_link);
 				}
 				if(in_link.of!=null && (in_link.of.width!=0 || in_link.of.bias!=0) && in_link.uf!=null && (in_link.uf.width!=0 || in_link.uf.bias!=0))
 				{
@@ -2859,7 +2860,7 @@ namespace BELVIFEN
 			{
 				out_link.exp.maximum = 0;
 				out_link.exp.minimum = 0;
-				out_link.exp.bias = 1;
+				out_link.exp.bias = shift_val;
 			}
 			modwire = module.mod_wire(prev.man, 0, -shift_val);
 			module.let(out_link.man, modwire);
@@ -3224,13 +3225,16 @@ namespace BELVIFEN
 				frac_calc = new System.Collections.Generic.List<bool>();
 				if(exp_link.exp != null && exp_link.exp.bias < 0)
 				{
-					// The fractional bits are also stored least significant first. frac_calc[k]
-					// selects the square root taken at step k+1, and the selected roots are
-					// multiplied together below.
+					// The fractional bits are stored most significant first, so frac_calc[k]
+					// (weight 2^-(k+1)) selects the square root taken at step k+1, and the
+					// selected roots are multiplied together below. For 1.25, exp_frac = 1 of 2^2
+					// gives [false, true]: the fourth root.
+					long frac_weight = Uty.exp2(-exp_link.exp.bias);
 					while(exp_frac != 0)
 					{
-						frac_calc.Add((exp_frac & 1) != 0);
-						exp_frac = exp_frac / 2;
+						frac_weight = frac_weight / 2;
+						frac_calc.Add(exp_frac >= frac_weight);
+						exp_frac = exp_frac % frac_weight;
 					}
 				}
 				square_link = in_link;
@@ -3716,10 +3720,12 @@ namespace BELVIFEN
 				frac_calc = new System.Collections.Generic.List<bool>();
 				if(exp_link.exp != null && exp_link.exp.bias < 0)
 				{
+					long frac_weight = Uty.exp2(-exp_link.exp.bias);
 					while(exp_frac != 0)
 					{
-						frac_calc.Add((exp_frac & 1) != 0);
-						exp_frac = exp_frac / 2;
+						frac_weight = frac_weight / 2;
+						frac_calc.Add(exp_frac >= frac_weight);
+						exp_frac = exp_frac % frac_weight;
 					}
 				}
 				square_link = in_link;

@@ -102,13 +102,13 @@ namespace BELVIFEN
         }
         public void add_and_not(Wire in1, Wire in2)
         {
-            // AND-NOT is false when in1 is false or in2 is constant true; a null or false in2
-            // leaves just in1.
+            // AND-NOT is false when in1 is false or in2 is constant true; a constant-true in1
+            // leaves the inverse of in2, and a null or false in2 leaves just in1.
             if      (in1 == null || (in1.width == 0 && in1.bias == 0) || (in2 != null && (in2.width == 0 && in2.bias != 0))) {
                 /* nothing */
             }
             else if (in1 != null && in1.width == 0 && in1.bias != 0) {
-                this.add(in2);
+                this.add(in2 == null ? in1 : _module.not(in2));
             }
             else if (in2 == null || (in2.width == 0 && in2.bias == 0)) {
                 this.add(in1);
@@ -123,7 +123,7 @@ namespace BELVIFEN
                 /* nothing */
             }
             else if (in1 != null && in1.width == 0 && in1.bias != 0) {
-                this.add(in2);
+                this.add(in2 == null ? in1 : module.not(in2));
             }
             else if (in2 == null || (in2.width == 0 && in2.bias == 0)) {
                 this.add(in1);

@@ -90,7 +90,7 @@ namespace BELVIFEN {
 				item = item0;
 				if( item.ope_term != null && item.ope_term.ope.str == "-" ){
 					item = item.ope_term.term;
-					if( item.ope != null && item.ope.str == "-" ){ item.ope = new Ope("+"); } else { item.ope = new Ope("-"); }
+					if( item0.ope != null && item0.ope.str == "-" ){ item.ope = new Ope("+"); } else { item.ope = new Ope("-"); }
 				}
 				l.Add( item );
 			}
@@ -132,10 +132,12 @@ namespace BELVIFEN {
 				Coders.fd_coder(dummy_module,top_func,list,eiviron,coder_errors);
 				// Activity is cleared and then spread back from every top output so that only
 				// logic reaching an output is marked active.
-				clear_active(dummy_module.modules[0],list);
-				foreach( WirePair item in dummy_module.modules[0].outports ){ item.external.active = true; back_activate( item.local , list ); }
+				if( dummy_module.modules.Count != 0 ){
+					clear_active(dummy_module.modules[0],list);
+					foreach( WirePair item in dummy_module.modules[0].outports ){ item.external.active = true; back_activate( item.local , list ); }
+				}
 				radioButton3.Enabled = true;
-				if( eiviron.reduce_let ){ reduce_let( dummy_module.modules[0] , list ); }
+				if( eiviron.reduce_let && dummy_module.modules.Count != 0 ){ reduce_let( dummy_module.modules[0] , list ); }
 				if( compile_errors.errors != 0 || coder_errors.errors != 0 ){
 					radioButton3.Enabled = true;
 					disp_error( compile_errors , coder_errors );
@@ -152,7 +154,7 @@ namespace BELVIFEN {
 					verilogVToolStripMenuItem.Enabled = true;
 					logLToolStripMenuItem.Enabled = true;
 					csvCToolStripMenuItem1.Enabled = false;
-					node_text = node_report( dummy_module.modules[0] , 0 );
+					node_text = dummy_module.modules.Count != 0 ? node_report( dummy_module.modules[0] , 0 ) : "";
 					if( dummy_module.modules.Count != 0 ){
 						vlog_text = make_vlog( dummy_module.modules[0] );
 						ready_node();
@@ -166,9 +168,7 @@ namespace BELVIFEN {
 						radioButton5.Enabled = true;
 						disp("log");
 					}
-					// modules[0] is read here and on line 136 even though the Count test on line
-					// 137 comes before it, so an empty module list fails at line 136.
-					log_text += dummy_module.modules[0].use_defined();
+					if( dummy_module.modules.Count != 0 ){ log_text += dummy_module.modules[0].use_defined(); }
 					start_cm();
 				}
 			}

@@ -81,9 +81,8 @@ namespace BELVIFEN
 		            if(lines[i][k] == '\r'){ continue;  }
 		            if(lines[i][k] == '\t'){
 		                // A tab pads with spaces up to the next multiple of Module1.bp, counted
-		                // from the tab's index in the raw line, not from the expanded width. With
-		                // bp = 4, a tab at k = 1 adds 3 spaces.
-		                for(int l=0; l < Module1.bp - (k % Module1.bp); l++){
+		                // from the expanded width. With bp = 4, a tab at column 1 adds 3 spaces.
+		                for(int l = line.Length % Module1.bp; l < Module1.bp; l++){
 		                    line = line + " ";
 		                }
 		            }

@@ -96,7 +96,7 @@ namespace BELVIFEN
                     {
                         // Pads up to the next tab stop, e.g. with cb 4 a tab at column 5 adds 3
                         // spaces.
-                        for (int m = 0; m < Module1.cb - j % Module1.cb; m++)
+                        for (int m = line.Length % Module1.cb; m < Module1.cb; m++)
                         {
                             line += " ";
                         }
@@ -1465,7 +1465,7 @@ namespace BELVIFEN
                 right_vars2 = ret0;
             }
             j = 0;
-            if (right_vars2 != null)
+            if (left_vars2 != null && right_vars2 != null)
             {
                 for (i = 0; i < right_vars2.Count; i++)
                 {

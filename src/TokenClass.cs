@@ -96,7 +96,7 @@ public class TokenClass {
         return ret;
     }
     public long reduct(string ope, IndentedList list, System.IO.StreamWriter file) {
-        long x = eval_atom(ope, list, file);
+        long x = eval_term(list, file);
         long ret;
         int i;
         if (ope == "m&" || ope == "m_and") {
@@ -285,7 +285,9 @@ public class TokenClass {
     }
     public long eval_const(string token, string width_str, [MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool sd, IndentedList list) {
         ///value_reg
-        _value = Uty.str2int(token);
+        if (!int.TryParse(token, out _value)) {
+            list.Add(string.Format("*** error(eval_const): const({0}) illegal", token));
+        }
         ///width_reg
         _width = Uty.str2int(width_str);
         ///s_reg

@@ -129,6 +129,38 @@ namespace CompilerTests
             Assert.Contains("wire [8:0] _var0 = c ? {a, 1'd0} : {1'd0, a};", form.vlog_text);
         }
 
+        // a minus before a negated operand adds it, a plus subtracts it
+        [Fact]
+        public void NegatedOperand_FlipsTheSign()
+        {
+            Assert.Contains("assign z = {1'd0, a} + {1'd0, b};", Compile("#nonstop\r\n#inport a man(0,255,0)\r\n#inport b man(0,255,0)\r\nz = a - -b\r\n").vlog_text);
+            Assert.Contains("assign z = {1'd0, a} - {1'd0, b};", Compile("#nonstop\r\n#inport a man(0,255,0)\r\n#inport b man(0,255,0)\r\nz = a + -b\r\n").vlog_text);
+        }
+
+        // clip of an underflowing input, reduce2 by a count of 2, a power of 1.25 (the fourth
+        // root), and an if on a condition that may be NaN, whose exponent is chosen in _if
+        [Fact]
+        public void StandardFunctionsAndNanIf_FollowTheirOperands()
+        {
+            Form1 form = Compile("#nonstop\r\n#inport a man(0,255,0) uf\r\nz = clip(a)\r\n");
+            Assert.Contains("wire [7:0] _var0 = a_uf ? 8'd0 : a;", form.vlog_text);
+
+            form = Compile("#nonstop\r\n#inport a man(0,255,0)\r\nz = reduce2(a, 2)\r\n");
+            Assert.Contains("const out z_exp(external: ext2_exp) = 2", form.vlog_text);
+
+            form = Compile("#nonstop\r\n#inport a man(0,255,0)\r\nz = a ^ 1.25\r\n");
+            Assert.Matches(@"_mul_\d+ u\d+\(\.in1\(in1\), \.in2\(rt_1\),", form.vlog_text);
+            Assert.DoesNotContain("(rt_2)", form.vlog_text);
+
+            form = new Form1();
+            form.Show();
+            form.eiviron.nan_result = Eiviron.NAN_PROPA;
+            form.mhdl_text = "#nonstop\r\n#inport c man(0,1,0) nan\r\n#inport a man(0,255,0) exp(0,3,0) e\r\n#inport b man(0,255,0) exp(0,3,0) e\r\nz = c ? a : b\r\n";
+            form.compile1();
+            Assert.Matches(@"module _if_\d+\((.|\n)*assign out_exp = t_cond \? in1_exp : in2_exp;", form.vlog_text);
+            Assert.DoesNotContain("wire [1:0] out_exp", form.vlog_text);
+        }
+
         [Fact]
         public void SquareOfIntegerInput_GivesProduct()
         {
