@@ -157,6 +157,7 @@ Partial Public Class frmPrincipal
                     Executa_Comando("insert into cad_clientes_controle_treino (cod_cli, data, dia) values (" & Codigo_Cliente.ToString & ",'" & Format(Date.Now, "dd/MM/yyyy") & "', 0)", "")
                     Dia_Semana_Hoje = Retorna_Treino_Pacote_Funcional(Codigo_Cliente, True)
                 End If
+                SqlDr_Controle_Treino.Close()
             End If
 
             If cfg.Tipo_Treino = "C" Then   'circuito
@@ -280,8 +281,8 @@ Partial Public Class frmPrincipal
                 cmd3.Parameters.AddWithValue("@id_exercicio", Dia_Semana_Hoje)
                 cmd3.Connection.Open()
                 Dim dr3 As SqlClient.SqlDataReader = cmd3.ExecuteReader(CommandBehavior.CloseConnection)
-                Conteudo_Impressao = Conteudo_Impressao & vbNewLine & vbNewLine
                 If dr3.HasRows() Then
+                    Conteudo_Impressao = Conteudo_Impressao & vbNewLine & vbNewLine
                     Do While dr3.Read
                         If cfg.Agrupar_Exercicios Then
                             If Grupo_Ex <> dr3.Item("grupo") Then

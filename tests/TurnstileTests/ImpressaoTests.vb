@@ -126,4 +126,42 @@ Public Class ImpressaoTests
             escuta.Stop()
         End Try
     End Sub
+
+    ' Package mode, a workout with no exercises: nothing is printed without
+    ' imprimir_aviso_de_aluno_sem_treino, and its notice with it. Each print closes its package read,
+    ' so a pool of two connections serves them all.
+    <Fact>
+    Public Sub Pacote_Sem_Exercicios_So_Imprime_O_Aviso_E_Fecha_A_Conexao()
+        Dim escuta As TcpListener = CatracaDeTeste.Escuta()
+        Dim perguntas As New List(Of String)
+        Dim relogio As System.Windows.Forms.Timer = Dialogos(perguntas)
+        Dim conexao As String = StringConexao
+        Dim antes As String() = Impressos({})
+        Dim form As New frmPrincipal
+        Try
+            form.Show()
+            Catraca = escuta.AcceptSocket()
+            Executa_Comando("insert into cad_clientes (cod_cli, nome, qtd_dias_treino, obs_treino) values (9, 'CARLA', 0, '')", "")
+            Executa_Comando("insert into cad_modelo_dia_semana (id_exercicio, ativo, especifico_patologia) values (10, 1, 0)", "")
+            cfg.Tipo_Treino = "P"
+            cfg.Cod_Cli = 9
+            cfg.Imprimir_Aviso_De_Aluno_Sem_Treino = False
+            StringConexao = conexao & "Max Pool Size=2;Connect Timeout=3;"
+            form.ImpressaoTreino(9)
+            form.ImpressaoTreino(9)
+            Assert.Empty(perguntas)
+
+            cfg.Imprimir_Aviso_De_Aluno_Sem_Treino = True
+            form.ImpressaoTreino(9)
+            Assert.Contains("TREINO NÃO ENCONTRADO", Texto_Impresso(antes, "TREINO NÃO ENCONTRADO"))
+            Assert.Empty(perguntas)
+            Assert.Single(Impressos(antes))
+        Finally
+            StringConexao = conexao
+            cfg.Tipo_Treino = "C"
+            form.Dispose()
+            relogio.Stop()
+            escuta.Stop()
+        End Try
+    End Sub
 End Class
