@@ -1133,8 +1133,8 @@ namespace BELVIFEN
             return ret;
         }
         /// <summary>
-        /// Reduces factors pairwise into a balanced tree. The inner nodes follow the logic-multiply
-        /// setting, but the final node is always "_mul".
+        /// Reduces factors pairwise into a balanced tree. All nodes, the final one included, follow
+        /// the logic-multiply setting.
         /// </summary>
         public Var alloc_mul_ex(Var @out, List<Var> vars, Proc func, int ln)
         {
@@ -1201,7 +1201,7 @@ namespace BELVIFEN
                 @out = tmp_var(vars[0].proc);
             }
             alloc_proc0 = new AllocProc(@out, ln);
-            alloc_proc0.name = "_mul";
+            alloc_proc0.name = eiviron.use_logic_mul ? "_mull" : "_mul";
             alloc_proc0.invars.Add(vars[0]);
             if (vars.Count > 1)
                 alloc_proc0.invars.Add(vars[1]);

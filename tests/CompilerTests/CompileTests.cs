@@ -14,10 +14,11 @@ namespace CompilerTests
     // button5_Click does once the licence test has passed.
     public class CompileTests
     {
-        static Form1 Compile(string source)
+        static Form1 Compile(string source, bool use_logic_mul = false)
         {
             Form1 form = new Form1();
             form.Show();
+            form.eiviron.use_logic_mul = use_logic_mul;  // as EivironEditor's OK sets it
             form.mhdl_text = source;
             form.compile1();
             return form;
@@ -170,6 +171,16 @@ namespace CompilerTests
             Assert.Contains("input [7:0] a,", form.vlog_text);
             Assert.Contains("output [15:0] p);", form.vlog_text);
             Assert.Contains("assign out = in1 * in1;", form.vlog_text);
+        }
+
+        // with the logic multiplier chosen, a product of two factors is a _mull node too
+        [Fact]
+        public void LogicMultiplySetting_HoldsForTwoFactors()
+        {
+            Form1 form = Compile("#nonstop\r\n#inport a man(0,255,0)\r\n#inport b man(0,255,0)\r\nz = a * b\r\n", true);
+
+            Assert.Contains("( z ) = _mull( a b )", Form1.func_text);
+            Assert.Contains("_mull_1 u1(.in1(a), .in2(b), .out(z));", form.vlog_text);
         }
 
         // Mono's text box ends a typed line with "\n" alone
