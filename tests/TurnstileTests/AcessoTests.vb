@@ -71,6 +71,8 @@ Public Class AcessoTests
         Assert.Equal("CARLOS SOUZA" & vbNewLine & "Pago até:" & Format(Now.AddDays(30), "dd/MM/yyyy"), Mensagem())
         Envia(Catraca, "01+REON+000+81]]" & Format(Now, "dd/MM/yyyy HH:mm:ss") & "]")
         Espera(Function() Retorna_Consulta("select count(*) from mov_frequencia where cod_cli = 1", "") = "1")
+        ' The rotation's handling ends by clearing cfg.Cod_Cli, which the next test's form shares.
+        Espera(Function() cfg.Cod_Cli = 0)
         Assert.Equal("0", Retorna_Consulta("select liberacao_manual from mov_frequencia where cod_cli = 1", ""))
     End Sub
 
